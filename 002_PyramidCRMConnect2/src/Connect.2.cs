@@ -1,0 +1,125 @@
+namespace PyramidCRMConnect2
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Runtime.InteropServices;
+    using Extensibility;
+    using Microsoft.Office.Core;
+
+    [ProgId("PyramidCRMConnect2.Connect"), Guid("92681D91-A75E-4ECC-B06C-19E01FC36C30")]
+    public partial class Connect : IDTExtensibility2, IRibbonExtensibility
+    {
+        /// <summary>
+        /// Returns an empty list for notes and any unlisted item class, never null.
+        /// </summary>
+        private List<string> GetEmailAddresses(object item)
+        {
+            List<string> emails = new List<string>();
+            switch ((int)(item as dynamic).Class)
+            {
+                // 43 (Microsoft Outlook Mail Item)
+                // 45 (Microsoft Outlook Post Item)
+                case 43:
+                case 45:
+                    dynamic inMail = null;
+
+                    // For received mail and for every post item, the sender is used. For mail in
+                    // the sent folder, the first recipient is used instead.
+                    if (!IsInSentMailFolder(item as dynamic) || (item as dynamic).Class == 45)
+                    {
+                        if ((item as dynamic).SenderEmailType.ToUpper() == "SMTP")
+                        {
+                            emails.Add((item as dynamic).SenderEmailAddress);
+                        }
+
+                        if ((item as dynamic).Class == 43)
+                        {
+                            inMail = (item as dynamic).Sender;
+                        }
+                        else
+                        {
+                            // Post items have no sender entry to resolve, so only the raw SMTP
+                            // sender address applies.
+                            inMail = null;
+                        }
+                    }
+                    else
+                    {
+                        dynamic recipients = (item as dynamic).Recipients;
+                        dynamic recipient;
+
+                        if (recipients != null && recipients.Count > 0)
+                        {
+                            // Get first recipient
+                            recipient = recipients[1];
+                            // Only the first recipient (the collection is 1-based) is resolved,
+                            // and its address is kept only if it contains "@".
+                            inMail = recipient.AddressEntry;
+
+                            if (recipient.Address.Contains("@") == true)
+                            {
+                                emails.Add(recipient.Address);
+                            }
+                        }
+                    }
+
+                    if (inMail != null)
+                    {
+                        // A directory user is tried before a distribution list. If the entry is
+                        // neither, no directory addresses are added.
+                        var senderPart = inMail.GetExchangeUser() ?? inMail.GetExchangeDistributionList();
+
+                        if (senderPart != null)
+                        {
+                            string email = senderPart.PrimarySmtpAddress;
+                            // Directory addresses are added only when not already present, but the
+                            // sender, recipient and contact addresses added directly are not
+                            // checked for duplicates.
+                            if (!string.IsNullOrEmpty(email) && (emails.Contains(email) == false)) emails.Add(email);
+                            try
+                            {
+                                foreach (var p in senderPart.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x800F101E"))
+                                {
+                                    string address = p;
+                                    int pos = address.IndexOf(':');
+                                    string prefix = address.Substring(0, pos).ToUpper();
+                                    string value = address.Substring(pos + 1);
+                                    if (prefix == "SMTP" && (emails.Contains(value) == false)) emails.Add(value);
+                                }
+                            }
+                            catch (COMException)
+                            {
+                            }
+                        }
+                    }
+                    break;
+
+                // 40 (Microsoft Outlook Contact)
+                case 40:
+                    // Contact addresses of any type other than SMTP are ignored.
+                    if ((item as dynamic).Email1AddressType.ToUpper() == "SMTP")
+                    {
+                        emails.Add((item as dynamic).Email1Address);
+                    }
+
+                    if ((item as dynamic).Email2AddressType.ToUpper() == "SMTP")
+                    {
+                        emails.Add((item as dynamic).Email2Address);
+                    }
+
+                    if ((item as dynamic).Email3AddressType.ToUpper() == "SMTP")
+                    {
+                        emails.Add((item as dynamic).Email3Address);
+                    }
+
+                    break;
+
+                // 44 (Microsoft Outlook Note)
+                case 44:
+                    break;
+            }
+
+            return emails;
+        }
+    }
+}
