@@ -1,0 +1,67 @@
+using System.Net;
+using System.Net.Sockets;
+using System.Threading;
+using pytcp;
+using Xunit;
+
+namespace pytcp.Tests
+{
+    public class PyTCPTests
+    {
+        static int FreePort()
+        {
+            var l = new TcpListener(IPAddress.Loopback, 0);
+            l.Start();
+            int port = ((IPEndPoint)l.LocalEndpoint).Port;
+            l.Stop();
+            return port;
+        }
+
+        static PyTCP.PyTCPServer StartServer(int port)
+        {
+            var server = new PyTCP.PyTCPServer(port);
+            // The listener starts on its own thread: wait until it accepts.
+            for (int i = 0; i < 100; i++)
+            {
+                try { using (new TcpClient("127.0.0.1", port)) return server; }
+                catch (SocketException) { Thread.Sleep(50); }
+            }
+            return server;
+        }
+
+        [Fact]
+        public void SentMessageRaisesServerEventAndWaitingSenderGetsOk()
+        {
+            int port = FreePort();
+            var server = StartServer(port);
+            var received = new ManualResetEventSlim();
+            string text = null;
+            server.PyTCPServerEvent += (s, ev) => { if (ev.ReceivedMessage != "") { text = ev.ReceivedMessage; received.Set(); } };
+
+            string answer;
+            Assert.Equal(1, PyTCP.SendPyMessage("127.0.0.1", port, "CTI_RECV:0701234567\r\n", true, out answer));
+            Assert.Equal("ok\r\n", answer);
+            Assert.True(received.Wait(5000));
+            Assert.Equal("CTI_RECV:0701234567\r\n", text);
+            server.Stop();
+        }
+
+        [Fact]
+        public void RefusedPortGivesZeroAndEmptyAnswer()
+        {
+            string answer;
+            Assert.Equal(0, PyTCP.SendPyMessage("127.0.0.1", FreePort(), "CTI_SHOW", true, out answer));
+            Assert.Equal("", answer);
+        }
+
+        [Fact]
+        public void StoppedServerNoLongerAccepts()
+        {
+            int port = FreePort();
+            var server = StartServer(port);
+            Assert.Equal(0, server.Stop());
+            Thread.Sleep(200);
+            Assert.Throws<SocketException>(() => new TcpClient("127.0.0.1", port));
+        }
+    }
+}
