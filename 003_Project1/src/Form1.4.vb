@@ -412,7 +412,7 @@ Partial Friend Class Form1
 		AdjustTextStatus()
 	End Sub
 	
-	Private Sub etPhone1_OnSpeakerphoneHookSwitch(ByVal Sender As System.Object, ByVal e As System.EventArgs) Handles etPhone1.OnSpeakerphoneVolume
+	Private Sub etPhone1_OnSpeakerphoneHookSwitch(ByVal Sender As System.Object, ByVal e As System.EventArgs) Handles etPhone1.OnSpeakerphoneHookSwitch
 		LogPrint("etPhone1.OnSpeakerphoneHookSwitch")
 		
 		If etPhone1.SpeakerphoneMicrophoneAndSpeaker = True Then
@@ -649,7 +649,8 @@ Partial Friend Class Form1
 			RegtextListenPort = textListenPort.Text
             textPyPort.Text = myKey.GetValue("textPyPort")
             RegtextPyPort = textPyPort.Text
-            CheckActive.Checked = myKey.GetValue("CheckActive")
+            ' Set through CheckState: Mono raises CheckStateChanged only for a CheckState change.
+            CheckActive.CheckState = If(CBool(myKey.GetValue("CheckActive")), CheckState.Checked, CheckState.Unchecked)
 			RegCheckActive = CheckActive.Checked
 			
 			' Lock and Timer1 are changed only when saved settings were found.

@@ -16,7 +16,6 @@ Partial Friend Class Form1
         Dim Right As Integer
         Dim Bottom As Integer
     End Structure
-    Declare Function GetWindowRect Lib "user32" (ByVal hwnd As Integer, ByRef lpRect As RECT) As Integer
 
 
 	'-------------------------------------------------
@@ -50,8 +49,8 @@ Partial Friend Class Form1
 
         GroupBox3.Select()
         Me.Text = "Pyramid CTI " & My.Application.Info.Version.ToString ' Prgoram name and version in top
-        CheckActive.CheckState = System.Windows.Forms.CheckState.Checked
         CheckBoxLock.CheckState = System.Windows.Forms.CheckState.Checked
+        CheckActive.CheckState = System.Windows.Forms.CheckState.Checked
         Timer1.Enabled = False
     End Sub
 
@@ -125,7 +124,7 @@ Partial Friend Class Form1
         AdjustTextStatus()
     End Sub
 
-    Private Sub etLine1_OnIdle(ByVal sender As Object, ByVal e As AxetTT37.IetLineEvents_OnIdleEvent)
+    Private Sub etLine1_OnIdle(ByVal sender As Object, ByVal e As AxetTT37.IetLineEvents_OnIdleEvent) Handles etLine1.OnIdle
 		State = ""
         LogPrint("etLine1.OnIdle")
         CommandAnswer.Enabled = False
@@ -290,8 +289,9 @@ Partial Friend Class Form1
         GetWindowRect(GroupBox3.Handle.ToInt32, loc1)
         Me.Width = loc1.Right - loc1.Left + 20
         Me.Height = loc1.Bottom - loc1.Top + 40
-        CheckTAPI.Checked = True
-        CheckPyramid.Checked = True
+        ' Set through CheckState: Mono raises CheckStateChanged only for a CheckState change.
+        CheckTAPI.CheckState = CheckState.Checked
+        CheckPyramid.CheckState = CheckState.Checked
     End Sub
 
     Private Sub SetModeTest()
@@ -304,8 +304,8 @@ Partial Friend Class Form1
 
         Me.Width = loc2.Right - loc1.Left + 25
         Me.Height = loc3.Bottom - loc1.Top + 30 + 20
-        CheckTAPI.Checked = False
-        CheckPyramid.Checked = False
+        CheckTAPI.CheckState = CheckState.Unchecked
+        CheckPyramid.CheckState = CheckState.Unchecked
         TextStatus.Text = ""
         AdjustTextStatus()
     End Sub

@@ -208,8 +208,7 @@ namespace pytcp
 
 
             /// <summary>
-            /// Set by the listener thread if binding fails. Because that happens asynchronously, it
-            /// may still be false just after the constructor returns.
+            /// Set by the constructor if binding the port fails.
             /// </summary>
             public bool bListenerError = false;
             private TcpListener myListener;
@@ -220,6 +219,10 @@ namespace pytcp
                 {
                     this.gport = listenPort;
                     mustListen = true;
+                    // The port is bound before the thread starts, so a Stop right after the
+                    // constructor releases it and a new server can take it at once.
+                    myListener = new TcpListener( IPAddress.Any, listenPort );
+                    myListener.Start();
                     lthread = new Thread( this.Listen );
                     lthread.IsBackground = true;
                     lthread.Start();
@@ -229,7 +232,7 @@ namespace pytcp
 
                 catch
                 {
-
+                    this.bListenerError = true;
                 }
 
 
@@ -284,18 +287,6 @@ namespace pytcp
             //Listen for connections
             public void Listen()
             {
-                int mypyTCPPort = gport;
-
-                try
-                {
-                    myListener = new TcpListener( IPAddress.Any, mypyTCPPort );
-                    myListener.Start();
-                }
-                catch
-                {
-                    this.bListenerError = true;
-                    return;
-                }
                 // Stop clears mustListen and then stops the listener. That makes the blocking
                 // accept throw, and the empty catch lets the loop re-check the flag and exit.
                 while ( mustListen )
@@ -334,8 +325,7 @@ namespace pytcp
             }
 
             /// <summary>
-            /// Returns 0, or -1 if the listener was never created, for example before the thread
-            /// has started.
+            /// Returns 0, or -1 if the listener was never created.
             /// </summary>
             public int Stop()
             {

@@ -17,23 +17,11 @@ namespace pytcp.Tests
             return port;
         }
 
-        static PyTCP.PyTCPServer StartServer(int port)
-        {
-            var server = new PyTCP.PyTCPServer(port);
-            // The listener starts on its own thread: wait until it accepts.
-            for (int i = 0; i < 100; i++)
-            {
-                try { using (new TcpClient("127.0.0.1", port)) return server; }
-                catch (SocketException) { Thread.Sleep(50); }
-            }
-            return server;
-        }
-
         [Fact]
         public void SentMessageRaisesServerEventAndWaitingSenderGetsOk()
         {
             int port = FreePort();
-            var server = StartServer(port);
+            var server = new PyTCP.PyTCPServer(port);
             var received = new ManualResetEventSlim();
             string text = null;
             server.PyTCPServerEvent += (s, ev) => { if (ev.ReceivedMessage != "") { text = ev.ReceivedMessage; received.Set(); } };
@@ -58,10 +46,22 @@ namespace pytcp.Tests
         public void StoppedServerNoLongerAccepts()
         {
             int port = FreePort();
-            var server = StartServer(port);
+            var server = new PyTCP.PyTCPServer(port);
             Assert.Equal(0, server.Stop());
             Thread.Sleep(200);
             Assert.Throws<SocketException>(() => new TcpClient("127.0.0.1", port));
+        }
+
+        [Fact]
+        public void ServerStartedRightAfterAnothersStopTakesThePort()
+        {
+            int port = FreePort();
+            new PyTCP.PyTCPServer(port).Stop();
+            var server = new PyTCP.PyTCPServer(port);
+            string answer;
+            Assert.False(server.bListenerError);
+            Assert.Equal(1, PyTCP.SendPyMessage("127.0.0.1", port, "CTI_SHOW\r\n", true, out answer));
+            server.Stop();
         }
     }
 }

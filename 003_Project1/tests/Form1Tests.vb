@@ -1,0 +1,128 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Net.Sockets
+Imports Microsoft.Win32
+
+' Form1 with the stand-in telephone line, a TCP listener playing Pyramid.
+<Collection("Desktop")>
+Public Class Form1Tests
+
+    ' Starts the form with saved settings and picks the normal mode, as a user does.
+    Private Shared Function StartInNormalMode(ByVal typ As String, ByVal pyramid As PyramidListener, ByVal listenPort As Integer) As Project1.Form1
+        Desktop.SaveSettings(typ, pyramid.Port, listenPort)
+        Dim form As Project1.Form1 = Desktop.StartForm()
+        Desktop.Run(Sub() form.ApplicationMode.SelectedItem = "Normaldrift")
+        Return form
+    End Function
+
+    <Fact>
+    Public Sub RingingLineWithTyp1SendsCallerToPyramid()
+        Using pyramid As New PyramidListener()
+            Dim form As Project1.Form1 = StartInNormalMode("Typ 1", pyramid, Desktop.FreePort())
+            Try
+                Desktop.Run(Sub() form.etLine1.Ring("0701234567"))
+                Assert.Equal("CTI_RECV:0701234567" & vbCrLf, pyramid.NextMessage())
+                Assert.Equal("0701234567", Desktop.Run(Function() form.TextBox1.Text))
+            Finally
+                Desktop.CloseForm(form)
+            End Try
+        End Using
+    End Sub
+
+    ' The call is answered at the telephone. Typ 2 sends when the call connects: an external
+    ' caller, else any caller with digits. Typ 3 sends only an external connected number.
+    <Theory>
+    <InlineData("Typ 2", "0701234567", "CTI_RECV:0701234567")>
+    <InlineData("Typ 2", "1234", "CTI_RECV:1234")>
+    <InlineData("Typ 2", "anonymous", Nothing)>
+    <InlineData("Typ 3", "0701234567", "CTI_RECV:0701234567")>
+    <InlineData("Typ 3", "1234", Nothing)>
+    Public Sub AnsweredCallSendsNumberByTypRule(ByVal typ As String, ByVal caller As String, ByVal expected As String)
+        Using pyramid As New PyramidListener()
+            Dim form As Project1.Form1 = StartInNormalMode(typ, pyramid, Desktop.FreePort())
+            Try
+                Desktop.Run(Sub() form.etLine1.Ring(caller))
+                Assert.True(Desktop.WaitFor(Function() form.CommandAnswer.Enabled))
+                Desktop.Run(Function() form.etLine1.CallAnswer())
+                Assert.Equal(If(expected Is Nothing, Nothing, expected & vbCrLf), pyramid.NextMessage())
+                Assert.Null(pyramid.NextMessage())
+            Finally
+                Desktop.CloseForm(form)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CtiCallFromPyramidDialsTheNumber()
+        Using pyramid As New PyramidListener()
+            Dim listenPort As Integer = Desktop.FreePort()
+            Dim form As Project1.Form1 = StartInNormalMode("Typ 1", pyramid, listenPort)
+            Try
+                Dim answer As String = Nothing
+                Assert.Equal(1, pytcp.PyTCP.SendPyMessage("127.0.0.1", listenPort, "CTI_CALL:0812345" & vbCrLf, True, answer))
+                Assert.True(Desktop.WaitFor(Function() form.etLine1.CallConnectedIDNumber = "0812345"))
+                Assert.Equal("0812345", Desktop.Run(Function() form.TextNumberReceived.Text))
+                Assert.Equal(1, Desktop.Run(Function() form.etLine1.CallOrigin))
+            Finally
+                Desktop.CloseForm(form)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FirstStartWithNoSavedSettingsOpensTheLine()
+        Desktop.ForgetSettings()
+        Dim form As Project1.Form1 = Desktop.StartForm()
+        Try
+            Assert.False(Desktop.Run(Function() form.IsDisposed))
+            Assert.True(Desktop.Run(Function() form.etLine1.DeviceActive))
+        Finally
+            Desktop.CloseForm(form)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SettingsSavedOnCloseAreLoadedOnNextStart()
+        Desktop.ForgetSettings()
+        Dim form As Project1.Form1 = Desktop.StartForm()
+        Desktop.Run(Sub()
+                        form.Typ.SelectedItem = "Typ 3"
+                        form.textPyPort.Text = "4711"
+                        form.textListenPort.Text = "4712"
+                        form.ValidateChildren(ValidationConstraints.None)
+                    End Sub)
+        Desktop.CloseForm(form)
+
+        form = Desktop.StartForm()
+        Try
+            Assert.Equal("Typ 3", Desktop.Run(Function() CStr(form.Typ.SelectedItem)))
+            Assert.Equal("4711", Desktop.Run(Function() form.textPyPort.Text))
+            Assert.Equal("4712", Desktop.Run(Function() form.textListenPort.Text))
+            Assert.Equal("Stand-in line 1", Desktop.Run(Function() CStr(form.TAPIDevice.SelectedItem)))
+            Assert.True(Desktop.Run(Function() form.etLine1.DeviceActive))
+        Finally
+            Desktop.CloseForm(form)
+        End Try
+    End Sub
+
+    ' CTI_QUIT ends the whole process, so the program runs as its own process here, on a first
+    ' start in normal mode, where it listens on the port its form gives (7890).
+    <Fact>
+    Public Sub CtiQuitEndsTheProgram()
+        Desktop.ForgetSettings()
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Project1.exe") & """ NORMAL")
+        info.UseShellExecute = False
+        info.RedirectStandardInput = True
+        info.RedirectStandardOutput = True
+        Using program As Process = Process.Start(info)
+            Try
+                Assert.StartsWith("line: ", program.StandardOutput.ReadLine())
+                Dim answer As String = Nothing
+                Assert.Equal(1, pytcp.PyTCP.SendPyMessage("127.0.0.1", 7890, "CTI_QUIT" & vbCrLf, True, answer))
+                Assert.True(program.WaitForExit(20000))
+            Finally
+                If Not program.HasExited Then program.Kill()
+            End Try
+        End Using
+    End Sub
+End Class
