@@ -6,7 +6,6 @@ namespace PyramidCRMConnect2
     using Extensibility;
     using Microsoft.Office.Core;
 
-    [ProgId("PyramidCRMConnect2.Connect"), Guid("92681D91-A75E-4ECC-B06C-19E01FC36C30")]
     public partial class Connect : IDTExtensibility2, IRibbonExtensibility
     {
         /// <summary>

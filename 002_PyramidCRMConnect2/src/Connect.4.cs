@@ -4,7 +4,6 @@ using System.Security;
 using Extensibility;
 using Microsoft.Office.Core;
 using Microsoft.Office.Interop.Outlook;
-using MdiForms;
 using System.Collections.Generic;
 using System.Runtime.ExceptionServices;
 
@@ -147,8 +146,8 @@ namespace PyramidCRMConnect2
                             {
                                 foreach (string em in emailAdress.Split(new char[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
                                 {
-                                    object recipient = item.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod,
-                                                                                   null, item.GetType().InvokeMember("Recipients", System.Reflection.BindingFlags.GetProperty, null, item, null), new object[] { em });
+                                    object recipients = item.GetType().InvokeMember("Recipients", System.Reflection.BindingFlags.GetProperty, null, item, null);
+                                    object recipient = recipients.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod, null, recipients, new object[] { em });
                                     // A new recipient defaults to To. Only Cc and Bcc ids change
                                     // its Type, and the type must be set before Resolve.
                                     if (control.Id.StartsWith("Cc")) recipient.GetType().InvokeMember("Type", System.Reflection.BindingFlags.SetProperty, null, recipient, new object[] { OlMailRecipientType.olCC });
@@ -170,8 +169,8 @@ namespace PyramidCRMConnect2
                             {
                                 foreach (string em in em2.Split(new char[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
                                 {
-                                    object recipient = item.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod,
-                                                                                   null, item.GetType().InvokeMember("Recipients", System.Reflection.BindingFlags.GetProperty, null, item, null), new object[] { em });
+                                    object recipients = item.GetType().InvokeMember("Recipients", System.Reflection.BindingFlags.GetProperty, null, item, null);
+                                    object recipient = recipients.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod, null, recipients, new object[] { em });
                                     if (control.Id.StartsWith("Cc")) recipient.GetType().InvokeMember("Type", System.Reflection.BindingFlags.SetProperty, null, recipient, new object[] { OlMailRecipientType.olCC });
                                     else if (control.Id.StartsWith("Bcc")) recipient.GetType().InvokeMember("Type", System.Reflection.BindingFlags.SetProperty, null, recipient, new object[] { OlMailRecipientType.olBCC });
                                     recipient.GetType().InvokeMember("Resolve", System.Reflection.BindingFlags.InvokeMethod, null, recipient, null);
@@ -190,8 +189,8 @@ namespace PyramidCRMConnect2
                             {
                                 foreach (string em in em3.Split(new char[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
                                 {
-                                    object recipient = item.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod,
-                                                                                   null, item.GetType().InvokeMember("Recipients", System.Reflection.BindingFlags.GetProperty, null, item, null), new object[] { em });
+                                    object recipients = item.GetType().InvokeMember("Recipients", System.Reflection.BindingFlags.GetProperty, null, item, null);
+                                    object recipient = recipients.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod, null, recipients, new object[] { em });
                                     if (control.Id.StartsWith("Cc")) recipient.GetType().InvokeMember("Type", System.Reflection.BindingFlags.SetProperty, null, recipient, new object[] { OlMailRecipientType.olCC });
                                     else if (control.Id.StartsWith("Bcc")) recipient.GetType().InvokeMember("Type", System.Reflection.BindingFlags.SetProperty, null, recipient, new object[] { OlMailRecipientType.olBCC });
                                     recipient.GetType().InvokeMember("Resolve", System.Reflection.BindingFlags.InvokeMethod, null, recipient, null);
@@ -258,7 +257,7 @@ namespace PyramidCRMConnect2
                             // This drops every reference held by this wrapper to the window
                             // object. After this point control.Context must not be used again in
                             // this call.
-                            Marshal.FinalReleaseComObject(control.Context);
+                            if (Marshal.IsComObject(control.Context)) Marshal.FinalReleaseComObject(control.Context);
                             return;
                         default:
                             throw new System.Exception("Oväntat kontroll-id: " + control.Id);

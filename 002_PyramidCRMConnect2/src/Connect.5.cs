@@ -20,7 +20,7 @@ namespace PyramidCRMConnect2
         /// Copies one Outlook item to the CRM system, dispatching on its Outlook class number. Any
         /// class not listed below is ignored without notice.
         /// </summary>
-        void CopyOutlookItemToPyramid(IntPtr window, dynamic item)
+        internal void CopyOutlookItemToPyramid(IntPtr window, dynamic item)
         {
             Outlook.Categories categories = item.Session.Categories;
             // The category is added only when the lookup by name returns null, so repeated copies
@@ -52,7 +52,7 @@ namespace PyramidCRMConnect2
                     // Recipient addresses are joined with ";", so an item with no recipients
                     // passes an empty string.
                     string sTo = string.Join(";", GetEmailAddresses(item));
-                    pyramid.CopyMail(window, item.EntryId, sTo, item.Subject, ConstructHtml(item), f, IsInSentMailFolder(item));
+                    pyramid.CopyMail(window, sTo, item.EntryId, item.Subject, ConstructHtml(item), f, IsInSentMailFolder(item));
                     break;
                 case 48 /*olTask*/:
                     string importance = "";

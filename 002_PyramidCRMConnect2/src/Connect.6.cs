@@ -3,8 +3,6 @@ using System.IO;
 
 namespace PyramidCRMConnect2;
 
-[System.Runtime.InteropServices.ProgId("PyramidCRMConnect2.Connect")]
-[System.Runtime.InteropServices.Guid("92681D91-A75E-4ECC-B06C-19E01FC36C30")]
 public partial class Connect : Extensibility.IDTExtensibility2, Microsoft.Office.Core.IRibbonExtensibility
 {
     [System.Security.SecurityCritical]

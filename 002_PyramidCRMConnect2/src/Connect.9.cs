@@ -1,8 +1,4 @@
 using Outlook = Microsoft.Office.Interop.Outlook;
-using OfficeNE = Microsoft.Office.Interop.Owc11;
-using AccessNE = Microsoft.Office.Interop.Access;
-using ExcelNE = Microsoft.Office.Interop.Excel;
-using Excel = Microsoft.Office.Interop.Excel;
 using Office = Microsoft.Office.Core;
 using System;
 using System.Collections.Generic;
@@ -13,7 +9,6 @@ using System.Security;
 using System.Windows;
 using System.Windows.Forms;
 using System.Windows.Threading;
-using Word = Microsoft.Office.Interop.Word;
 
 namespace PyramidCRMConnect2
 {

@@ -17,9 +17,9 @@ namespace PyramidCRMConnect2
     [ProgId("PyramidCRMConnect2.Connect"), GuidAttribute("92681D91-A75E-4ECC-B06C-19E01FC36C30")]
     public partial class Connect : Extensibility.IDTExtensibility2, IRibbonExtensibility
     {
-        private object Application;
-        private IRibbonUI _ribbon;
-        private Pyramid _pyramid;
+        private dynamic Application;
+        private IRibbonUI ribbon;
+        private Pyramid pyramid;
 
 
         [DllImport("user32.dll")]
@@ -41,6 +41,36 @@ namespace PyramidCRMConnect2
             {
                 return (new Version(((dynamic)Application).Version)).Major;
             }
+        }
+
+        /// <summary>
+        /// Keeps the host application. In Outlook, a logged in user is logged out when Outlook
+        /// quits, and a mail sent with "Send and copy" is copied when it reaches Sent Items; the
+        /// folder's Items are kept so that its event stays hooked.
+        /// </summary>
+        public void OnConnection(object application, Extensibility.ext_ConnectMode connectMode, object addInInst, ref Array custom)
+        {
+            Application = application;
+            if (Application is Outlook.Application)
+            {
+                ((Outlook.Application)Application).Quit += QuitCallback;
+                Outlook.Items sentMailFolderItems = Application.Session.GetDefaultFolder(5).Items; // olFolderSentMail
+                sentMailFolderItems.ItemAdd += SentMailFolderItemAdd;
+                subscribedSentMailFolderItems.Add(sentMailFolderItems);
+            }
+            UpdateManager updateManager = new UpdateManager();
+            updateManager.InstallFolder = Path.GetDirectoryName(new Uri(this.GetType().Assembly.CodeBase).LocalPath);
+            updateManager.TryToRemoveOldTmpFiles();
+        }
+
+        public void OnDisconnection(Extensibility.ext_DisconnectMode removeMode, ref Array custom)
+        {
+            foreach (Outlook.Items sentMailFolderItems in subscribedSentMailFolderItems)
+                sentMailFolderItems.ItemAdd -= SentMailFolderItemAdd;
+            subscribedSentMailFolderItems.Clear();
+            if (Application is Outlook.Application)
+                ((Outlook.Application)Application).Quit -= QuitCallback;
+            Application = null;
         }
 
         public void OnAddInsUpdate(ref Array custom)
@@ -65,8 +95,8 @@ namespace PyramidCRMConnect2
         {
             try
             {
-                if (_pyramid != null && _pyramid.IsLoggedIn)
-                    _pyramid.Logout();
+                if (pyramid != null && pyramid.IsLoggedIn)
+                    pyramid.Logout();
             }
             catch (Exception ex)
             {
@@ -78,7 +108,7 @@ namespace PyramidCRMConnect2
         {
             // The CRM object is created once and reused; until it exists, the install folder is
             // checked on every call.
-            if (_pyramid == null)
+            if (pyramid == null)
             {
                 var pyramidFolder = PyramidFolder;
                 if (pyramidFolder == "")
@@ -91,20 +121,20 @@ namespace PyramidCRMConnect2
                     TaskDialog.Show(Resources.GetString("PyramidFolderNotAccessible"), Resources.GetString("LoginAborted"), "Pyramid CRM Connect", Resources.GetString("PyramidFolder") + ": " + pyramidFolder);
                     return false;
                 }
-                _pyramid = new Pyramid(pyramidFolder);
+                pyramid = new Pyramid(pyramidFolder);
                 // The ribbon may not be loaded yet, so the Login control is refreshed only when a
                 // ribbon reference exists.
-                _pyramid.LoginChanged += new LoginChangedHandler(delegate(bool login)
+                pyramid.LoginChanged += new LoginChangedHandler(delegate(bool login)
                 {
-                    if (_ribbon != null) _ribbon.InvalidateControl("Login");
+                    if (ribbon != null) ribbon.InvalidateControl("Login");
                 });
             }
 
-            if (!_pyramid.IsLoggedIn)
+            if (!pyramid.IsLoggedIn)
             {
-                if (!_pyramid.IsLoginAllowed)
+                if (!pyramid.IsLoginAllowed)
                 {
-                    TaskDialog.Show(Resources.GetString("LoginIsLocked"), _pyramid.LockMessage, "Pyramid CRM Connect 2", "");
+                    TaskDialog.Show(Resources.GetString("LoginIsLocked"), pyramid.LockMessage, "Pyramid CRM Connect 2", "");
                     return false;
                 }
                 else
@@ -136,10 +166,10 @@ namespace PyramidCRMConnect2
                     }
                     // Login may be cancelled or fail, so the result is read back from IsLoggedIn
                     // rather than assumed.
-                    _pyramid.Login(UserSettings.RememberPassword, UserSettings.HideLogin, Resources.Culture.TwoLetterISOLanguageName);
+                    pyramid.Login(UserSettings.RememberPassword, UserSettings.HideLogin, Resources.Culture.TwoLetterISOLanguageName);
                 }
             }
-            return _pyramid.IsLoggedIn;
+            return pyramid.IsLoggedIn;
         }
                 
         private string CreateUniqueEmptyMsgFile(string folder)

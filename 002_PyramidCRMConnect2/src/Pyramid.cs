@@ -26,15 +26,15 @@ namespace PyramidCRMConnect2
             }
             // Runs even when the try block throws an exception it does not catch only if that
             // exception is one of the two swallowed types; any other exception, including the one
-            // for a result other than 1, skips the release.
-            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(pbs);
+            // for a result other than 1, skips the release. Only a COM object is released.
+            if (System.Runtime.InteropServices.Marshal.IsComObject(pbs)) System.Runtime.InteropServices.Marshal.FinalReleaseComObject(pbs);
             pbs = null;
             IsLoggedIn = false;
         }
 
         public void ReleaseObject()
         {
-            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(pbs);
+            if (System.Runtime.InteropServices.Marshal.IsComObject(pbs)) System.Runtime.InteropServices.Marshal.FinalReleaseComObject(pbs);
             pbs = null;
             IsLoggedIn = false;
         }

@@ -1,6 +1,5 @@
 using System;
 using System.Windows.Forms;
-using PyramidCRMConnect2.Model;
 
 namespace PyramidCRMConnect2 {
     /// <summary>

@@ -71,7 +71,7 @@ namespace Microsoft.Office.Core
   public interface IRibbonControl
   {
     string Id { [DispId(1)] [return: MarshalAs(UnmanagedType.BStr)] get; }
-    object Context { [DispId(2)] [return: MarshalAs(UnmanagedType.IDispatch)] get; }
+    dynamic Context { [DispId(2)] [return: MarshalAs(UnmanagedType.IDispatch)] get; }
   }
 }
 
@@ -131,5 +131,122 @@ namespace Microsoft.Office.Interop.Outlook
     [DispId(0x5f)]
     [return: MarshalAs(UnmanagedType.Interface)]
     Category Add([In, MarshalAs(UnmanagedType.BStr)] string Name, [In, Optional, MarshalAs(UnmanagedType.Struct)] object Color, [In, Optional, MarshalAs(UnmanagedType.Struct)] object ShortcutKey);
+  }
+}
+
+namespace Microsoft.Office.Interop.Outlook
+{
+  [ComImport, TypeIdentifier]
+  [Guid("000630E4-0000-0000-C000-000000000046")]
+  public interface Categories : _Categories
+  {
+  }
+
+  [ComImport, TypeIdentifier]
+  [Guid("000630E5-0000-0000-C000-000000000046")]
+  public interface Category
+  {
+  }
+
+  [TypeIdentifier("00062fff-0000-0000-c000-000000000046", "Microsoft.Office.Interop.Outlook.OlCategoryColor")]
+  public enum OlCategoryColor
+  {
+    olCategoryColorDarkBlue = 23
+  }
+
+  [TypeIdentifier("00062fff-0000-0000-c000-000000000046", "Microsoft.Office.Interop.Outlook.OlMailRecipientType")]
+  public enum OlMailRecipientType
+  {
+    olCC = 2,
+    olBCC = 3
+  }
+
+  /// <summary>
+  /// Only some members are declared, so calls go through IDispatch by DispId.
+  /// </summary>
+  [ComImport, TypeIdentifier]
+  [Guid("00063034-0000-0000-C000-000000000046")]
+  [InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
+  public interface MailItem
+  {
+    string Subject { [DispId(0x37)] [return: MarshalAs(UnmanagedType.BStr)] get; }
+    string Categories { [DispId(0x9001)] [return: MarshalAs(UnmanagedType.BStr)] get; [DispId(0x9001)] [param: In, MarshalAs(UnmanagedType.BStr)] set; }
+    [DispId(0xf048)]
+    void Save();
+    [DispId(0xf04a)]
+    void Delete();
+  }
+
+  /// <summary>
+  /// The application's events are hooked through ApplicationEvents_Event; its members are used
+  /// late-bound.
+  /// </summary>
+  [ComImport, TypeIdentifier]
+  [Guid("00063001-0000-0000-C000-000000000046")]
+  [InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
+  public interface Application : ApplicationEvents_Event
+  {
+  }
+
+  [ComImport, TypeIdentifier]
+  [Guid("0006304E-0000-0000-C000-000000000046")]
+  [InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
+  public interface ApplicationEvents
+  {
+    [DispId(0xf007)]
+    void Quit();
+  }
+
+  [ComEventInterface(typeof(ApplicationEvents), typeof(ApplicationEvents))]
+  [TypeIdentifier("00062fff-0000-0000-c000-000000000046", "Microsoft.Office.Interop.Outlook.ApplicationEvents_Event")]
+  public interface ApplicationEvents_Event
+  {
+    event ApplicationEvents_QuitEventHandler Quit;
+  }
+
+  [ComImport, TypeIdentifier]
+  [Guid("00063041-0000-0000-C000-000000000046")]
+  [InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
+  public interface Items : ItemsEvents_Event
+  {
+  }
+
+  [ComImport, TypeIdentifier]
+  [Guid("00063077-0000-0000-C000-000000000046")]
+  [InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
+  public interface ItemsEvents
+  {
+    [DispId(0xf001)]
+    void ItemAdd([In, MarshalAs(UnmanagedType.IDispatch)] object Item);
+  }
+
+  [ComEventInterface(typeof(ItemsEvents), typeof(ItemsEvents))]
+  [TypeIdentifier("00062fff-0000-0000-c000-000000000046", "Microsoft.Office.Interop.Outlook.ItemsEvents_Event")]
+  public interface ItemsEvents_Event
+  {
+    event ItemsEvents_ItemAddEventHandler ItemAdd;
+  }
+}
+
+namespace Microsoft.Office.Core
+{
+  [TypeIdentifier("2df8d04c-5bfa-101b-bde5-00aa0044de52", "Microsoft.Office.Core.MsoAppLanguageID")]
+  public enum MsoAppLanguageID
+  {
+    msoLanguageIDInstall = 1
+  }
+}
+
+namespace PyramidCRMConnect2
+{
+  /// <summary>
+  /// The window handle of an Office window (explorer, inspector, document).
+  /// </summary>
+  [ComImport]
+  [Guid("00000114-0000-0000-C000-000000000046")]
+  [InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
+  public interface IOleWindow
+  {
+    IntPtr GetWindow();
   }
 }

@@ -1,0 +1,83 @@
+// Example program doing Office's part for the add-in: started with Outlook, Word or Excel and the
+// add-in's dll, it connects the add-in, prints its ribbon and takes typed commands for what a user does.
+using System;
+using System.IO;
+using System.Linq;
+
+namespace OfficeStandIn
+{
+    public static class Program
+    {
+        const string Help = @"Commands (fields separated by |):
+  mail SENDER|RECIPIENTS;...|SUBJECT|HTML[|CID=IMAGEFILE]   a received mail, selected
+  post SENDER|SUBJECT|HTML                                  a post, selected
+  task SUBJECT|BODY|IMPORTANCE 0-2|START yyyy-mm-dd or empty
+  appointment SUBJECT|BODY|IMPORTANCE|LOCATION|ALLDAY true/false|START|END   (yyyy-mm-dd HH:mm)
+  note TEXT
+  open                    opens the selected item in its own window
+  new [inline]            starts a new mail, in its own window or inline
+  close                   closes the item's window
+  send                    sends the mail being written
+  click ID                clicks a ribbon control
+  tick ID / untick ID     ticks or unticks a check box
+  pick ID ITEM            picks a drop-down or gallery item (its id or index)
+  type ID TEXT            types text into a combo box
+  ribbon                  prints the ribbon again
+  quit";
+
+        public static int Main(string[] args)
+        {
+            if (args.Length != 2)
+            {
+                Console.WriteLine("usage: Office.exe Outlook|Word|Excel PyramidCRMConnect2.dll\n\n" + Help);
+                return 2;
+            }
+            var host = new Host(args[0], args[1]);
+            Console.WriteLine(host.Outlook != null ? Help : Help.Split('\n').First() + "\n  click ID, tick ID, untick ID, pick ID ITEM, type ID TEXT, ribbon, quit");
+            string line;
+            while ((line = Console.ReadLine()) != null)
+            {
+                string[] words = line.Trim().Split(new[] { ' ' }, 2);
+                string rest = words.Length > 1 ? words[1] : "";
+                string[] fields = rest.Split('|');
+                try
+                {
+                    switch (words[0])
+                    {
+                        case "": break;
+                        case "mail":
+                        case "post":
+                            MailItem mail = words[0] == "post" ? host.ReceiveMail(fields[0], "", fields[1], fields[2], true) : host.ReceiveMail(fields[0], fields[1], fields[2], fields[3]);
+                            foreach (string attachment in fields.Skip(4))
+                            {
+                                string[] cidFile = attachment.Split(new[] { '=' }, 2);
+                                mail.Attachments.Add(new Attachment(Path.GetFileName(cidFile[1]), cidFile[0], File.ReadAllBytes(cidFile[1])));
+                            }
+                            break;
+                        case "task": host.AddTask(fields[0], fields[1], int.Parse(fields[2]), fields[3] == "" ? (DateTime?)null : DateTime.Parse(fields[3])); break;
+                        case "appointment": host.AddAppointment(fields[0], fields[1], int.Parse(fields[2]), fields[3], bool.Parse(fields[4]), DateTime.Parse(fields[5]), DateTime.Parse(fields[6])); break;
+                        case "note": host.AddNote(rest); break;
+                        case "open": host.Open(); break;
+                        case "new": host.NewMail(rest == "inline"); break;
+                        case "close": host.CloseInspector(); break;
+                        case "send": host.Send(); break;
+                        case "click": host.Click(rest); break;
+                        case "tick": host.Tick(rest, true); break;
+                        case "untick": host.Tick(rest, false); break;
+                        case "pick": host.Pick(rest.Split(' ')[0], rest.Split(new[] { ' ' }, 2)[1]); break;
+                        case "type": host.Type(rest.Split(' ')[0], rest.Split(new[] { ' ' }, 2).ElementAtOrDefault(1) ?? ""); break;
+                        case "ribbon": host.Ribbon.Print(); break;
+                        case "quit": host.Quit(); return 0;
+                        default: Console.WriteLine(Help); break;
+                    }
+                }
+                catch (Exception e)
+                {
+                    Console.WriteLine("error: " + (e.InnerException ?? e).Message);
+                }
+            }
+            host.Quit();
+            return 0;
+        }
+    }
+}
