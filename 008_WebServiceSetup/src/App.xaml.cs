@@ -1,0 +1,11 @@
+using System.Windows;
+
+namespace WebServiceSetup
+{
+	/// <summary>
+	/// The installer of Pyramid's web service; it starts MainWindow.
+	/// </summary>
+	public partial class App : Application
+	{
+	}
+}
