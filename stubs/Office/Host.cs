@@ -28,7 +28,10 @@ namespace OfficeStandIn
             Assembly addIn = Assembly.LoadFrom(Path.GetFullPath(addInDll));
             AppDomain.CurrentDomain.AssemblyResolve += (s, e) => new AssemblyName(e.Name).Name == addIn.GetName().Name ? addIn : null;
             Com.AddIn = addIn;
-            Type connect = addIn.GetTypes().Single(t => t.GetCustomAttributes<ProgIdAttribute>().Any(p => p.Value == ProgId));
+            Type[] types;
+            try { types = addIn.GetTypes(); }
+            catch (ReflectionTypeLoadException e) { types = e.Types.Where(t => t != null).ToArray(); } // e.g. WPF types, which Mono lacks
+            Type connect = types.Single(t => t.GetCustomAttributes<ProgIdAttribute>().Any(p => p.Value == ProgId));
             Connect = Activator.CreateInstance(connect);
 
             string ribbonId;
@@ -155,7 +158,7 @@ namespace OfficeStandIn
         /// <summary>The program ends: Outlook raises Quit, then the add-in is disconnected.</summary>
         public void Quit()
         {
-            if (Outlook != null) Outlook.Quit();
+            if (Outlook != null && !Outlook.HasQuit) Outlook.Quit();
             Array custom = new object[0];
             ((dynamic)Connect).OnBeginShutdown(ref custom);
             ((dynamic)Connect).OnDisconnection((dynamic)Enum.ToObject(Com.AddIn.GetType("Extensibility.ext_DisconnectMode"), 0), ref custom); // ext_dm_HostShutdown

@@ -75,6 +75,8 @@ namespace OfficeStandIn
                 {
                     Console.WriteLine("error: " + (e.InnerException ?? e).Message);
                 }
+                // The add-in may have quit Outlook (to restart it after an update).
+                if (host.Outlook != null && host.Outlook.HasQuit) break;
             }
             host.Quit();
             return 0;
