@@ -173,8 +173,6 @@ namespace pytcp
             private Thread lthread;  //listener Thread
 
 
-            private int gport;
-
             public class PyTCPEventArgs : CancelEventArgs
             {
 
@@ -217,7 +215,6 @@ namespace pytcp
             {
                 try
                 {
-                    this.gport = listenPort;
                     mustListen = true;
                     // The port is bound before the thread starts, so a Stop right after the
                     // constructor releases it and a new server can take it at once.

@@ -30,7 +30,7 @@ namespace OfficeStandIn
         public OutlookApplication(string version)
         {
             Version = version;
-            Explorer = Com.New<Explorer>(this);
+            Explorer = Com.New<Explorer>();
         }
 
         public Explorer ActiveExplorer() { return Explorer; }
@@ -45,7 +45,7 @@ namespace OfficeStandIn
 
         public Inspector Open(object item)
         {
-            Inspector = Com.New<Inspector>(this, item);
+            Inspector = Com.New<Inspector>(item);
             return Inspector;
         }
 
@@ -366,10 +366,8 @@ namespace OfficeStandIn
     [AddInType("PyramidCRMConnect2.IOleWindow")]
     public class Explorer
     {
-        readonly OutlookApplication application;
-        public Explorer(OutlookApplication application)
+        public Explorer()
         {
-            this.application = application;
             CommandBars = new CommandBars(() => ActiveInlineResponse);
         }
 
@@ -385,7 +383,7 @@ namespace OfficeStandIn
     [AddInType("PyramidCRMConnect2.IOleWindow")]
     public class Inspector
     {
-        public Inspector(OutlookApplication application, object item)
+        public Inspector(object item)
         {
             CurrentItem = item;
             CommandBars = new CommandBars(() => CurrentItem as MailItem);

@@ -28,14 +28,11 @@ namespace OfficeStandIn
         {
             this.addIn = addIn;
             this.context = context;
-            RibbonId = ribbonId;
             customUI = XElement.Parse(xml);
             Console.WriteLine("ribbon {0}:", ribbonId);
             if (customUI.Attribute("onLoad") != null) Call(customUI.Attribute("onLoad").Value, this);
             Print();
         }
-
-        public string RibbonId { get; }
 
         /// <summary>The controls with ids of their own (gallery and drop-down items aside).</summary>
         public IEnumerable<XElement> Controls

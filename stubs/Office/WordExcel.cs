@@ -16,7 +16,6 @@ namespace OfficeStandIn
         }
 
         public string Name { get { return "Microsoft Word"; } }
-        public string Version { get { return "16.0"; } }
         public Document ActiveDocument { get; } = new Document();
         public WordWindow Window { get; }
         public WordDialogs Dialogs { get; }
@@ -106,7 +105,6 @@ namespace OfficeStandIn
         }
 
         public string Name { get { return "Microsoft Excel"; } }
-        public string Version { get { return "16.0"; } }
         public Workbook ActiveWorkbook { get; } = new Workbook();
         public object Window { get; } = new object();
         public Names Names { get; } = new Names();
