@@ -117,6 +117,16 @@ Public Class Form1Tests
         Using program As Process = Process.Start(info)
             Try
                 Assert.StartsWith("line: ", program.StandardOutput.ReadLine())
+                ' The line opens while the form loads, and Mono runs an Invoke from another thread
+                ' on that thread until the load is over. A ring typed at the stand-in is taken on
+                ' the form's thread, so once it shows, Pyramid's message reaches the form as it
+                ' does on Windows.
+                program.StandardInput.WriteLine("ring 0701234567")
+                Do
+                    Dim shown As String = program.StandardOutput.ReadLine()
+                    Assert.NotNull(shown)
+                    If shown = "line: call from 0701234567" Then Exit Do
+                Loop
                 Dim answer As String = Nothing
                 Assert.Equal(1, pytcp.PyTCP.SendPyMessage("127.0.0.1", 7890, "CTI_QUIT" & vbCrLf, True, answer))
                 Assert.True(program.WaitForExit(20000))
