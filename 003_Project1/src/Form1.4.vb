@@ -623,22 +623,6 @@ Partial Friend Class Form1
 			gLogtoFile = CheckBoxLog.Checked
 			RegCheckBoxLog = CheckBoxLog.CheckState
 			
-			' A missing value reads as Nothing and converts to index 0.
-			ApplicationMode.SelectedIndex = myKey.GetValue("ApplicationMode")
-			RegApplicationMode = ApplicationMode.SelectedIndex
-			RegTAPIDevice = myKey.GetValue("TAPIDevice")
-			TAPIDevice.SelectedItem = RegTAPIDevice
-            ' Detects a saved device that is not among the available devices; the user is warned,
-            ' the event is logged and the business system is told.
-            If TAPIDevice.SelectedItem <> RegTAPIDevice Then
-                MsgBox(VB.Now & ": Varning: " & RegTAPIDevice & " finns i registry men ej bland tillgängliga enheter.", MsgBoxStyle.OkOnly, "Pyramid CTI")
-                LogPrint(VB.Now & ": Varning: " & RegTAPIDevice & " finns i registry men ej bland tillgängliga enheter.")
-
-                pytcp.PyTCP.SendPyMessage(textPyIP.Text, System.Convert.ToInt32(textPyPort.Text), "CTI_NOTFOUND: " & SelectedTAPIDevice & vbCrLf, False, gid)
-                LogPrint("Sent to Pyramid [CTI_NOTFOUND: " & SelectedTAPIDevice & "]")
-                AdjustTextStatus()
-            End If
-            SelectedTAPIDevice = RegTAPIDevice
             ' CStr turns a missing value into an empty string, which the check below replaces with
             ' "Typ 1".
             Typ.SelectedItem = CStr(myKey.GetValue("Typ"))
@@ -649,6 +633,24 @@ Partial Friend Class Form1
 			RegtextListenPort = textListenPort.Text
             textPyPort.Text = myKey.GetValue("textPyPort")
             RegtextPyPort = textPyPort.Text
+			' Read after the Pyramid address and ports, as the normal mode starts the Pyramid server on the
+			' listen port and a device that is not found is reported to Pyramid.
+			' A missing value reads as Nothing and converts to index 0.
+			ApplicationMode.SelectedIndex = myKey.GetValue("ApplicationMode")
+			RegApplicationMode = ApplicationMode.SelectedIndex
+			RegTAPIDevice = myKey.GetValue("TAPIDevice")
+			TAPIDevice.SelectedItem = RegTAPIDevice
+            SelectedTAPIDevice = RegTAPIDevice
+            ' Detects a saved device that is not among the available devices; the user is warned,
+            ' the event is logged and the business system is told.
+            If TAPIDevice.SelectedItem <> RegTAPIDevice Then
+                MsgBox(VB.Now & ": Varning: " & RegTAPIDevice & " finns i registry men ej bland tillgängliga enheter.", MsgBoxStyle.OkOnly, "Pyramid CTI")
+                LogPrint(VB.Now & ": Varning: " & RegTAPIDevice & " finns i registry men ej bland tillgängliga enheter.")
+
+                pytcp.PyTCP.SendPyMessage(textPyIP.Text, System.Convert.ToInt32(textPyPort.Text), "CTI_NOTFOUND: " & SelectedTAPIDevice & vbCrLf, False, gid)
+                LogPrint("Sent to Pyramid [CTI_NOTFOUND: " & SelectedTAPIDevice & "]")
+                AdjustTextStatus()
+            End If
             ' Set through CheckState: Mono raises CheckStateChanged only for a CheckState change.
             CheckActive.CheckState = If(CBool(myKey.GetValue("CheckActive")), CheckState.Checked, CheckState.Unchecked)
 			RegCheckActive = CheckActive.Checked
@@ -689,6 +691,9 @@ Partial Friend Class Form1
 			End If
 		End If
 		
+		' Closing validates the active control and the controls that hold it on Windows, which flags a
+		' change in the settings group; Mono's Validate does nothing, so the flag is set here as there.
+		If ActiveControl Is GroupBox3 OrElse GroupBox3.Contains(ActiveControl) Then GbSetChangeFlag(GroupBox3, EventArgs.Empty)
 		' The save prompt appears only when a change was flagged, asking is enabled, and the
 		' values really differ from the loaded ones.
 		If gbSettingsChanged And doask Then

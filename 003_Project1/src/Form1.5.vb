@@ -43,7 +43,6 @@ Partial Friend Class Form1
 
 		'Default the first device
 		TAPIDevice.SelectedIndex = 0
-        ApplicationMode.SelectedIndex = 0 'normaldrift 
         Typ.SelectedIndex = 0 ' typ1
         LoadFromRegistry()
 
@@ -77,6 +76,8 @@ Partial Friend Class Form1
         End If
         CommandRecord.Enabled = False
         etLine1.DeviceActive = False
+        ' The tray icon goes with the form: one still shown keeps Mono's process from ending.
+        NotifyIcon1.Visible = False
 
         AdjustTextStatus()
         LogStop()
@@ -209,6 +210,9 @@ Partial Friend Class Form1
             Me.Visible = True
         ElseIf s.StartsWith("CTI_MINIMIZE", StringComparison.Ordinal) Then
             Me.WindowState = FormWindowState.Minimized
+            ' Hidden to the tray: on Windows Resize has done it already, Mono without a window
+            ' manager ignores the minimize.
+            Me.Visible = False
         End If
 		' CTI_Call check
         If Not CheckPyramid.Checked Then Exit Sub
@@ -325,6 +329,7 @@ Partial Friend Class Form1
 
     Private Sub Button7_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button7.Click
         Me.WindowState = FormWindowState.Minimized
+        Me.Visible = False ' as for CTI_MINIMIZE
         GetWindowRect(CheckTAPI.Handle.ToInt32, loc1)
         GetWindowRect(Me.Handle.ToInt32, loc2)
     End Sub

@@ -48,13 +48,13 @@ Public NotInheritable Class Desktop
         Registry.CurrentUser.DeleteSubKeyTree("SOFTWARE\Fenbezo", False)
     End Sub
 
-    ' Settings as the program saves them, for the test mode, so that a test picks the normal mode
-    ' itself and the Pyramid server starts on the listen port saved here.
-    Public Shared Sub SaveSettings(ByVal typ As String, ByVal pyramidPort As Integer, ByVal listenPort As Integer)
+    ' Settings as the program saves them, in the normal mode: the Pyramid server starts on the
+    ' listen port saved here.
+    Public Shared Sub SaveSettings(ByVal typ As String, ByVal pyramidPort As Integer, ByVal listenPort As Integer, Optional ByVal device As String = "Stand-in line 1")
         ForgetSettings()
         Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(SettingsKey)
-            key.SetValue("ApplicationMode", 1)
-            key.SetValue("TAPIDevice", "Stand-in line 1")
+            key.SetValue("ApplicationMode", 0)
+            key.SetValue("TAPIDevice", device)
             key.SetValue("Typ", typ)
             key.SetValue("textPyIP", "127.0.0.1")
             key.SetValue("textListenPort", listenPort.ToString())
@@ -65,19 +65,28 @@ Public NotInheritable Class Desktop
     End Sub
 
     Friend Shared Function StartForm() As Project1.Form1
-        Return Run(Function()
-                       Dim form As New Project1.Form1()
-                       form.Show()
-                       Return form
-                   End Function)
+        Dim form As Project1.Form1 = Nothing
+        RunAnswering(Sub()
+                         form = New Project1.Form1()
+                         form.Show()
+                     End Sub)
+        Return form
     End Function
 
-    ' Closes the form as a user does, answering every question it asks with answer.
+    ' Closes the form as a user does, answering every question it asks with answer. The program's
+    ' Pyramid server ends with its process; the test process goes on, so the server is stopped
+    ' first, as switching Pyramid off stops it.
     Friend Shared Sub CloseForm(ByVal form As Project1.Form1, Optional ByVal answer As DialogResult = DialogResult.Yes)
         If Run(Function() form.IsDisposed) Then Return
-        Dim closing As Boolean = True
+        Run(Sub() form.CheckPyramid.CheckState = CheckState.Unchecked)
+        RunAnswering(Sub() form.Close(), answer)
+    End Sub
+
+    ' Runs work on the form's thread, answering every message box it shows with answer.
+    Friend Shared Sub RunAnswering(ByVal work As Action, Optional ByVal answer As DialogResult = DialogResult.Yes)
+        Dim working As Boolean = True
         Dim answering As New Thread(Sub()
-                                        Do While closing
+                                        Do While working
                                             Run(Sub()
                                                     For Each box As Form In Application.OpenForms.Cast(Of Form)().ToList()
                                                         If box.GetType().Name.Contains("MessageBox") Then box.DialogResult = answer
@@ -88,10 +97,12 @@ Public NotInheritable Class Desktop
                                     End Sub)
         answering.IsBackground = True
         answering.Start()
-        Run(Sub() form.ApplicationMode.SelectedItem = "Testläge")
-        Run(Sub() form.Close())
-        closing = False
-        answering.Join()
+        Try
+            Run(work)
+        Finally
+            working = False
+            answering.Join()
+        End Try
     End Sub
 
     Public Shared Function FreePort() As Integer

@@ -7,12 +7,10 @@ Imports Microsoft.Win32
 <Collection("Desktop")>
 Public Class Form1Tests
 
-    ' Starts the form with saved settings and picks the normal mode, as a user does.
+    ' Starts the form with settings saved in the normal mode.
     Private Shared Function StartInNormalMode(ByVal typ As String, ByVal pyramid As PyramidListener, ByVal listenPort As Integer) As Project1.Form1
         Desktop.SaveSettings(typ, pyramid.Port, listenPort)
-        Dim form As Project1.Form1 = Desktop.StartForm()
-        Desktop.Run(Sub() form.ApplicationMode.SelectedItem = "Normaldrift")
-        Return form
+        Return Desktop.StartForm()
     End Function
 
     <Fact>
@@ -29,7 +27,7 @@ Public Class Form1Tests
         End Using
     End Sub
 
-    ' The call is answered at the telephone. Typ 2 sends when the call connects: an external
+    ' The person at the telephone answers. Typ 2 sends when the call connects: an external
     ' caller, else any caller with digits. Typ 3 sends only an external connected number.
     <Theory>
     <InlineData("Typ 2", "0701234567", "CTI_RECV:0701234567")>
@@ -43,7 +41,7 @@ Public Class Form1Tests
             Try
                 Desktop.Run(Sub() form.etLine1.Ring(caller))
                 Assert.True(Desktop.WaitFor(Function() form.CommandAnswer.Enabled))
-                Desktop.Run(Function() form.etLine1.CallAnswer())
+                Desktop.Run(Sub() form.etLine1.PickUp())
                 Assert.Equal(If(expected Is Nothing, Nothing, expected & vbCrLf), pyramid.NextMessage())
                 Assert.Null(pyramid.NextMessage())
             Finally
@@ -81,15 +79,18 @@ Public Class Form1Tests
         End Try
     End Sub
 
+    ' Changed in the settings group and saved on close (the answer to both questions is yes), the
+    ' normal mode's settings are used on the next start: its Pyramid server listens on the saved port.
     <Fact>
-    Public Sub SettingsSavedOnCloseAreLoadedOnNextStart()
+    Public Sub SettingsSavedOnCloseAreUsedOnNextStart()
         Desktop.ForgetSettings()
+        Dim listenPort As Integer = Desktop.FreePort()
         Dim form As Project1.Form1 = Desktop.StartForm()
         Desktop.Run(Sub()
                         form.Typ.SelectedItem = "Typ 3"
                         form.textPyPort.Text = "4711"
-                        form.textListenPort.Text = "4712"
-                        form.ValidateChildren(ValidationConstraints.None)
+                        form.textListenPort.Text = listenPort.ToString()
+                        form.ApplicationMode.SelectedItem = "Normaldrift"
                     End Sub)
         Desktop.CloseForm(form)
 
@@ -97,12 +98,54 @@ Public Class Form1Tests
         Try
             Assert.Equal("Typ 3", Desktop.Run(Function() CStr(form.Typ.SelectedItem)))
             Assert.Equal("4711", Desktop.Run(Function() form.textPyPort.Text))
-            Assert.Equal("4712", Desktop.Run(Function() form.textListenPort.Text))
             Assert.Equal("Stand-in line 1", Desktop.Run(Function() CStr(form.TAPIDevice.SelectedItem)))
             Assert.True(Desktop.Run(Function() form.etLine1.DeviceActive))
+            Dim answer As String = Nothing
+            Assert.Equal(1, pytcp.PyTCP.SendPyMessage("127.0.0.1", listenPort, "CTI_SHOW" & vbCrLf, True, answer))
+            Assert.True(Desktop.WaitFor(Function() form.Visible))
         Finally
             Desktop.CloseForm(form)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub SavedDeviceThatIsMissingIsReportedToPyramid()
+        Using pyramid As New PyramidListener()
+            Desktop.SaveSettings("Typ 1", pyramid.Port, Desktop.FreePort(), "Stand-in line 9")
+            Dim form As Project1.Form1 = Desktop.StartForm()
+            Try
+                Assert.Equal("CTI_NOTFOUND: Stand-in line 9" & vbCrLf, pyramid.NextMessage())
+            Finally
+                Desktop.CloseForm(form)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CtiMinimizeHidesTheWindowAndCtiShowShowsIt()
+        Using pyramid As New PyramidListener()
+            Dim listenPort As Integer = Desktop.FreePort()
+            Dim form As Project1.Form1 = StartInNormalMode("Typ 1", pyramid, listenPort)
+            Try
+                Dim answer As String = Nothing
+                pytcp.PyTCP.SendPyMessage("127.0.0.1", listenPort, "CTI_SHOW" & vbCrLf, True, answer)
+                Assert.True(Desktop.WaitFor(Function() form.Visible))
+                pytcp.PyTCP.SendPyMessage("127.0.0.1", listenPort, "CTI_MINIMIZE" & vbCrLf, True, answer)
+                Assert.True(Desktop.WaitFor(Function() Not form.Visible))
+            Finally
+                Desktop.CloseForm(form)
+            End Try
+        End Using
+    End Sub
+
+    ' Avsluta in the tray menu, answered yes, closes the form, and its tray icon goes with it.
+    <Fact>
+    Public Sub TrayAvslutaClosesTheFormAndItsTrayIcon()
+        Desktop.ForgetSettings()
+        Dim form As Project1.Form1 = Desktop.StartForm()
+        Desktop.RunAnswering(Sub() form.ToolStripMenuItem2.PerformClick())
+        Assert.True(Desktop.Run(Function() form.IsDisposed))
+        Assert.False(form.NotifyIcon1.Visible)
     End Sub
 
     ' CTI_QUIT ends the whole process, so the program runs as its own process here, on a first

@@ -3,6 +3,7 @@
 ' The line prints what it does on standard output. A person plays the far end by typing on the
 ' program's standard input:
 '   ring <number>     a call from <number> is offered on the line
+'   answer            the person at the telephone answers the offered call
 '   hangup            the far end hangs up
 '   digits <digits>   the far end presses digits (reported while digit monitoring is on)
 ' Events are raised on the form's thread, after the call that caused them has returned, as the
@@ -298,13 +299,13 @@ Namespace AxetTT37
                 Console.WriteLine("line: hung up")
                 m_call = CallState.Disconnected
                 CallDisconnectMode = 1
-                RaiseEvent OnDisconnected(Me, New IetLineEvents_OnDisconnectedEvent())
+                Post(Sub() RaiseEvent OnDisconnected(Me, New IetLineEvents_OnDisconnectedEvent()))
             End If
             If m_call <> CallState.Idle Then
                 m_call = CallState.Idle
                 CallMonitorDigitsActive = False
-                RaiseEvent OnIdle(Me, New IetLineEvents_OnIdleEvent())
-                RaiseEvent OnCallEnd(Me, New IetLineEvents_OnCallEndEvent())
+                Post(Sub() RaiseEvent OnIdle(Me, New IetLineEvents_OnIdleEvent()))
+                Post(Sub() RaiseEvent OnCallEnd(Me, New IetLineEvents_OnCallEndEvent()))
             End If
             Return True
         End Function
@@ -336,7 +337,14 @@ Namespace AxetTT37
             Console.WriteLine("line: far end hung up")
             m_call = CallState.Disconnected
             CallDisconnectMode = 1
-            RaiseEvent OnDisconnected(Me, New IetLineEvents_OnDisconnectedEvent())
+            Post(Sub() RaiseEvent OnDisconnected(Me, New IetLineEvents_OnDisconnectedEvent()))
+        End Sub
+
+        ' The person at the telephone answers the offered call: the line connects as for CallAnswer.
+        Public Sub PickUp()
+            If m_call <> CallState.Offering Then Return
+            Console.WriteLine("line: answered at the telephone")
+            Connect(CallCallerIDNumber)
         End Sub
 
         ' The far end presses digits: reported while the program monitors digits.
@@ -365,6 +373,7 @@ Namespace AxetTT37
                 Dim argument As String = If(words.Length > 1, words(1).Trim(), "")
                 Select Case words(0).ToLowerInvariant()
                     Case "ring" : BeginInvoke(Sub() Ring(argument))
+                    Case "answer" : BeginInvoke(New MethodInvoker(AddressOf PickUp))
                     Case "hangup" : BeginInvoke(New MethodInvoker(AddressOf FarEndHangup))
                     Case "digits" : BeginInvoke(Sub() ReceiveDigits(argument))
                 End Select
