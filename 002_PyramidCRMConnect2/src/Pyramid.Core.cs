@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using System.Runtime.InteropServices;
 
 namespace PyramidCRMConnect2
@@ -43,16 +44,21 @@ namespace PyramidCRMConnect2
         }
 
         /// <summary>
-        /// The server decides whether logins are allowed; LockMessage tells why not.
+        /// A LoginLock.txt in the Pyramid folder locks the login; LockMessage is its text.
         /// </summary>
         public bool IsLoginAllowed
         {
-            get { return !(bool)Server.IsLoginLocked(crm114); }
+            get { return !File.Exists(LockFile); }
         }
 
         public string LockMessage
         {
-            get { return (string)Server.LockMessage(crm114); }
+            get { return File.Exists(LockFile) ? File.ReadAllText(LockFile).Trim() : ""; }
+        }
+
+        private string LockFile
+        {
+            get { return Path.Combine(PyramidFolder, "LoginLock.txt"); }
         }
 
         /// <summary>

@@ -22,14 +22,17 @@ namespace PyramidCRMConnect2.Tests
         [Theory]
         [InlineData("sv")]
         [InlineData("en")]
-        public void EveryRibbonNamesOnlyControlsWithStringsAndCallbacksOfConnect(string language)
+        public void EveryRibbonNamesOnlyControlsWithStringsImagesAndCallbacksOfConnect(string language)
         {
             Resources.Culture = new System.Globalization.CultureInfo(language);
             foreach (string ribbonId in Ribbons)
             {
                 XElement customUI = XElement.Parse(Resources.GetXml(ribbonId));
-                foreach (XAttribute callback in customUI.DescendantsAndSelf().Attributes().Where(a => a.Name.LocalName.StartsWith("get") || a.Name.LocalName.StartsWith("on")))
+                foreach (XAttribute callback in customUI.DescendantsAndSelf().Attributes().Where(a => a.Name.LocalName.StartsWith("get") || a.Name.LocalName.StartsWith("on") || a.Name.LocalName == "loadImage"))
                     Assert.True(typeof(Connect).GetMethod(callback.Value) != null, ribbonId + ": Connect has no " + callback.Value);
+                Assert.Equal("LoadImage", (string)customUI.Attribute("loadImage"));
+                foreach (XAttribute image in customUI.Descendants().Attributes("image"))
+                    Assert.True(new Connect().LoadImage(image.Value) is System.Drawing.Image, ribbonId + ": no image " + image.Value);
                 foreach (string id in customUI.Descendants().Where(e => e.Name.LocalName != "item").Select(e => (string)e.Attribute("id")).Where(id => id != null))
                 {
                     string label = id == "Login" ? "LogIn" : id;
@@ -56,7 +59,7 @@ namespace PyramidCRMConnect2.Tests
             Assert.False(loggedIn);
             Assert.Contains(dialog, output);
             if (folder == "locked") Assert.Contains("Pyramid uppdateras.", output);
-            Assert.DoesNotContain("pbs: Login(", output);
+            Assert.DoesNotContain("pbs: LoadServer(", output);
         }
 
         [Fact]

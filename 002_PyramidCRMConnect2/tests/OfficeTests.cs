@@ -27,7 +27,7 @@ namespace PyramidCRMConnect2.Tests
         {
             Start("Outlook");
             MailItem mail = host.ReceiveMail("anna@kund.se", "me@firma.se", "Offert", "<p><img width=1 src=\"cid:logo\"></p>");
-            mail.Attachments.Add(new Attachment("logo.png", "logo", new byte[] { 1, 2, 3 }));
+            mail.Attachments.Add(new Attachment("logo", new byte[] { 1, 2, 3 }));
 
             string output = Do(() => host.Click("CopyToPyramid"));
 
@@ -89,9 +89,7 @@ namespace PyramidCRMConnect2.Tests
         public void SendAndCopyCopiesTheMailWhenItReachesSentItems(bool deleteAfterSubmit)
         {
             Start("Outlook");
-            MailItem mail = host.NewMail(false);
-            mail.Subject = "Avtal";
-            mail.Recipients.Add("kund@kund.se");
+            MailItem mail = host.NewMail(false, "kund@kund.se", "Avtal");
             mail.DeleteAfterSubmit = deleteAfterSubmit;
 
             string output = Do(() => host.Click("SendAndCopy"));
@@ -137,6 +135,13 @@ namespace PyramidCRMConnect2.Tests
             string path = Path.Combine(PyramidFolder, file);
             Assert.True(File.Exists(path));
             Assert.Contains("pbs: ActivityFromWordOrExcel(\"" + path + "\")", output);
+
+            // Changed since, it is saved again before it is copied.
+            host.Type("FieldDataNbr", "D123");
+            host.Type("FieldText", "Ordernummer");
+            output = Do(() => host.Click("InsertOwnField")) + Do(() => host.Click("CopyDocument"));
+            Assert.Contains("saved as " + path, output);
+            Assert.Contains("Ordernummer", File.ReadAllText(path));
         }
 
         [Fact]

@@ -58,10 +58,17 @@ namespace OfficeStandIn
         /// <summary>The ribbon the user works on: the open item's, else the main window's.</summary>
         public Ribbon Ribbon { get { return Outlook != null && Outlook.Inspector != null ? InspectorRibbon : MainRibbon; } }
 
-        public void Click(string id) { Act(() => Ribbon.Click(id)); }
-        public void Tick(string id, bool pressed) { Act(() => Ribbon.Tick(id, pressed)); }
-        public void Pick(string id, string item) { Act(() => Ribbon.Pick(id, item)); }
-        public void Type(string id, string text) { Act(() => Ribbon.Type(id, text)); }
+        public void Click(string id) { Act(id, () => Ribbon.Click(id)); }
+        public void Tick(string id, bool pressed) { Act(id, () => Ribbon.Tick(id, pressed)); }
+        public void Pick(string id, string item) { Act(id, () => Ribbon.Pick(id, item)); }
+        public void Type(string id, string text) { Act(id, () => Ribbon.Type(id, text)); }
+
+        /// <summary>The user acts on a control of the ribbon shown, if it holds one of that id.</summary>
+        void Act(string id, Action action)
+        {
+            if (Ribbon != null && Ribbon.Holds(id)) Act(action);
+            else Console.WriteLine("the ribbon shown has no control {0}", id);
+        }
 
         /// <summary>After each user action Outlook goes on with what it was asked: sending.</summary>
         void Act(Action action)
@@ -81,13 +88,19 @@ namespace OfficeStandIn
             return item;
         }
 
-        public MailItem ReceiveMail(string sender, string recipients, string subject, string html, bool post = false)
+        MailItem Compose(string recipients, string subject, string html, bool post = false)
         {
             var mail = Com.New<MailItem>(Outlook.Session, post);
-            mail.SenderEmailAddress = sender;
             mail.Subject = subject;
             mail.HTMLBody = html;
             foreach (string recipient in recipients.Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries)) mail.Recipients.Add(recipient);
+            return mail;
+        }
+
+        public MailItem ReceiveMail(string sender, string recipients, string subject, string html, bool post = false)
+        {
+            MailItem mail = Compose(recipients, subject, html, post);
+            mail.SenderEmailAddress = sender;
             return (MailItem)Select(Outlook.Session.Inbox, mail);
         }
 
@@ -114,17 +127,17 @@ namespace OfficeStandIn
         {
             object item = Outlook.Explorer.Selected.Single();
             Inspector inspector = Outlook.Open(item);
-            string ribbonId = item is AppointmentItem ? "Microsoft.Outlook.Appointment" : item is TaskItem ? "Microsoft.Outlook.Task"
-                : item is MailItem && ((MailItem)item).Class == 43 ? (((MailItem)item).Sent || ((MailItem)item).Parent == Outlook.Session.Drafts ? "Microsoft.Outlook.Mail.Compose" : "Microsoft.Outlook.Mail.Read")
-                : "Microsoft.Outlook.Note";
+            string ribbonId = item is AppointmentItem ? "Microsoft.Outlook.Appointment" : item is TaskItem ? "Microsoft.Outlook.Task" : item is NoteItem ? "Microsoft.Outlook.Note"
+                : ((MailItem)item).Class == 45 ? "Microsoft.Outlook.Post.Read"
+                : ((MailItem)item).Sent || ((MailItem)item).Parent == Outlook.Session.Drafts ? "Microsoft.Outlook.Mail.Compose" : "Microsoft.Outlook.Mail.Read";
             InspectorRibbon = LoadRibbon(ribbonId, () => inspector);
             return inspector;
         }
 
-        /// <summary>Starts a new mail: in its own window, or inline in the main window's reading pane.</summary>
-        public MailItem NewMail(bool inline)
+        /// <summary>Starts a new mail, as written so far: in its own window, or inline in the main window's reading pane.</summary>
+        public MailItem NewMail(bool inline, string recipients = "", string subject = "", string html = "")
         {
-            var mail = Com.New<MailItem>(Outlook.Session, false);
+            MailItem mail = Compose(recipients, subject, html);
             Outlook.Session.Drafts.Items.Add(mail);
             if (inline) Outlook.Explorer.ActiveInlineResponse = mail;
             else
@@ -145,7 +158,6 @@ namespace OfficeStandIn
         public void Send()
         {
             Act(() => MailBeingWritten.Send());
-            CloseInspector();
         }
 
         public void CloseInspector()

@@ -1,6 +1,7 @@
 // Stand-in for Outlook's object model, which cannot be had: the members the add-in calls, under the
 // names it calls them by, doing the work plainly. Items live in folders of one session; a sent mail
-// reaches Sent Items, whose Items raise ItemAdd, when the host delivers it after the user's action.
+// closes its window and reaches Sent Items, whose Items raise ItemAdd, when the host delivers it after
+// the user's action.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -13,7 +14,6 @@ namespace OfficeStandIn
     [AddInType("Microsoft.Office.Interop.Outlook.Application")]
     public class OutlookApplication
     {
-        public string Name { get { return "Outlook"; } }
         public string Version { get; }
         public bool IsTrusted { get { return true; } }
         public Namespace Session { get; } = new Namespace();
@@ -51,12 +51,14 @@ namespace OfficeStandIn
 
         public void CloseInspector() { Inspector = null; }
 
-        /// <summary>Sends what the user sent: each mail reaches Sent Items, unless it is deleted after submit.</summary>
+        /// <summary>Sends what the user sent: each mail closes where it was written and reaches Sent Items, unless it is deleted after submit.</summary>
         public void DeliverSentMail()
         {
             foreach (MailItem mail in Session.Outbox.ToList())
             {
                 Session.Outbox.Remove(mail);
+                if (Inspector != null && Inspector.CurrentItem == mail) CloseInspector();
+                if (Explorer.ActiveInlineResponse == mail) Explorer.ActiveInlineResponse = null;
                 Console.WriteLine("outlook: sent \"{0}\" to {1}", mail.Subject, string.Join(";", mail.Recipients.All.Select(r => r.Address)));
                 if (!mail.DeleteAfterSubmit) Session.SentMail.Items.Add(mail);
             }
@@ -86,19 +88,11 @@ namespace OfficeStandIn
             Notes = new Folder(this, "Notes");
         }
 
-        /// <summary>The default folders by Outlook's numbers: 5 Sent Items, 6 Inbox, 9 Calendar, 12 Notes, 13 Tasks, 16 Drafts.</summary>
+        /// <summary>The default folder by Outlook's number: the add-in asks for 5, Sent Items.</summary>
         public Folder GetDefaultFolder(int folderType)
         {
-            switch (folderType)
-            {
-                case 5: return SentMail;
-                case 6: return Inbox;
-                case 9: return Calendar;
-                case 12: return Notes;
-                case 13: return Tasks;
-                case 16: return Drafts;
-                default: throw new COMException("No default folder " + folderType);
-            }
+            if (folderType != 5) throw new COMException("No default folder " + folderType);
+            return SentMail;
         }
     }
 
@@ -126,23 +120,24 @@ namespace OfficeStandIn
 
     public class Folder
     {
+        readonly Namespace session;
+
         public Folder(Namespace session, string name)
         {
-            Session = session;
+            this.session = session;
             Name = name;
             EntryID = "FOLDER-" + name.ToUpperInvariant().Replace(' ', '-');
             Items = Com.New<Items>(this);
         }
 
-        public Namespace Session { get; }
         public string Name { get; }
         public string EntryID { get; }
-        public Store Store { get { return Session.Store; } }
+        public Store Store { get { return session.Store; } }
         public Items Items { get; }
     }
 
     [AddInType("Microsoft.Office.Interop.Outlook.Items")]
-    public class Items : IEnumerable
+    public class Items
     {
         readonly Folder folder;
         readonly List<object> items = new List<object>();
@@ -155,8 +150,6 @@ namespace OfficeStandIn
         public void remove_ItemAdd(Delegate handler) { itemAdd = Delegate.Remove(itemAdd, handler); }
 
         public int Count { get { return items.Count; } }
-        public object this[int index] { get { return items[index - 1]; } }
-        public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
 
         public void Add(OutlookItem item)
         {
@@ -183,7 +176,6 @@ namespace OfficeStandIn
             if (categories.Any(c => c.Name == Name)) throw new ArgumentException("The category exists: " + Name);
             var category = Com.New<Category>();
             category.Name = Name;
-            category.Color = Convert.ToInt32(Color);
             categories.Add(category);
             Console.WriteLine("outlook: category \"{0}\" added", Name);
             return category;
@@ -196,7 +188,6 @@ namespace OfficeStandIn
     public class Category
     {
         public string Name { get; set; }
-        public int Color { get; set; }
     }
 
     /// <summary>What every item has: its class number, entry id, session and folder.</summary>
@@ -237,7 +228,7 @@ namespace OfficeStandIn
 
         public string SenderEmailAddress { get; set; } = "";
         public string SenderEmailType { get { return "SMTP"; } }
-        public AddressEntry Sender { get { return new AddressEntry(SenderEmailAddress); } }
+        public AddressEntry Sender { get { return new AddressEntry(); } }
         public Recipients Recipients { get; } = new Recipients();
         public string HTMLBody { get; set; } = "";
         public Attachments Attachments { get; } = new Attachments();
@@ -282,8 +273,6 @@ namespace OfficeStandIn
 
     public class AddressEntry
     {
-        public AddressEntry(string address) { Address = address; }
-        public string Address { get; }
         /// <summary>Plain internet addresses: no Exchange user or distribution list behind them.</summary>
         public object GetExchangeUser() { return null; }
         public object GetExchangeDistributionList() { return null; }
@@ -296,7 +285,7 @@ namespace OfficeStandIn
         /// <summary>1 To, 2 Cc, 3 Bcc (the add-in sets it as its OlMailRecipientType).</summary>
         public object Type { get; set; } = 1;
         public bool Resolved { get; private set; }
-        public AddressEntry AddressEntry { get { return new AddressEntry(Address); } }
+        public AddressEntry AddressEntry { get { return new AddressEntry(); } }
 
         public bool Resolve()
         {
@@ -322,14 +311,12 @@ namespace OfficeStandIn
 
     public class Attachment
     {
-        public Attachment(string fileName, string contentId, byte[] data)
+        public Attachment(string contentId, byte[] data)
         {
-            FileName = fileName;
             PropertyAccessor = new PropertyAccessor(name =>
                 name.EndsWith("0x3712001E") ? contentId : name.EndsWith("0x37010102") ? (object)data : throw new COMException("No property " + name));
         }
 
-        public string FileName { get; }
         public PropertyAccessor PropertyAccessor { get; }
     }
 

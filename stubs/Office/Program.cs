@@ -15,7 +15,7 @@ namespace OfficeStandIn
   appointment SUBJECT|BODY|IMPORTANCE|LOCATION|ALLDAY true/false|START|END   (yyyy-mm-dd HH:mm)
   note TEXT
   open                    opens the selected item in its own window
-  new [inline]            starts a new mail, in its own window or inline
+  new [inline] [RECIPIENTS;...|SUBJECT|HTML]   starts a new mail, in its own window or inline
   close                   closes the item's window
   send                    sends the mail being written
   click ID                clicks a ribbon control
@@ -27,12 +27,12 @@ namespace OfficeStandIn
 
         public static int Main(string[] args)
         {
-            if (args.Length != 2)
+            if (args.Length < 2 || args.Length > 3)
             {
-                Console.WriteLine("usage: Office.exe Outlook|Word|Excel PyramidCRMConnect2.dll\n\n" + Help);
+                Console.WriteLine("usage: Office.exe Outlook|Word|Excel PyramidCRMConnect2.dll [OUTLOOK-VERSION, e.g. 14.0.0.0]\n\n" + Help);
                 return 2;
             }
-            var host = new Host(args[0], args[1]);
+            var host = args.Length == 3 ? new Host(args[0], args[1], args[2]) : new Host(args[0], args[1]);
             Console.WriteLine(host.Outlook != null ? Help : Help.Split('\n').First() + "\n  click ID, tick ID, untick ID, pick ID ITEM, type ID TEXT, ribbon, quit");
             string line;
             while ((line = Console.ReadLine()) != null)
@@ -51,14 +51,18 @@ namespace OfficeStandIn
                             foreach (string attachment in fields.Skip(4))
                             {
                                 string[] cidFile = attachment.Split(new[] { '=' }, 2);
-                                mail.Attachments.Add(new Attachment(Path.GetFileName(cidFile[1]), cidFile[0], File.ReadAllBytes(cidFile[1])));
+                                mail.Attachments.Add(new Attachment(cidFile[0], File.ReadAllBytes(cidFile[1])));
                             }
                             break;
                         case "task": host.AddTask(fields[0], fields[1], int.Parse(fields[2]), fields[3] == "" ? (DateTime?)null : DateTime.Parse(fields[3])); break;
                         case "appointment": host.AddAppointment(fields[0], fields[1], int.Parse(fields[2]), fields[3], bool.Parse(fields[4]), DateTime.Parse(fields[5]), DateTime.Parse(fields[6])); break;
                         case "note": host.AddNote(rest); break;
                         case "open": host.Open(); break;
-                        case "new": host.NewMail(rest == "inline"); break;
+                        case "new":
+                            bool inline = rest == "inline" || rest.StartsWith("inline ");
+                            fields = (inline ? rest.Substring(6).Trim() : rest).Split('|');
+                            host.NewMail(inline, fields[0], fields.ElementAtOrDefault(1) ?? "", fields.ElementAtOrDefault(2) ?? "");
+                            break;
                         case "close": host.CloseInspector(); break;
                         case "send": host.Send(); break;
                         case "click": host.Click(rest); break;

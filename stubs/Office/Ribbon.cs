@@ -1,6 +1,6 @@
 // Stand-in for Office's ribbon, which cannot be had: it reads the add-in's ribbon XML, calls the
-// callbacks the XML names on the add-in (by name, as Office does) and prints each control as the
-// get-callbacks give it.
+// callbacks the XML names on the add-in (by name, as Office does; loadImage once for each image name)
+// and prints each control as the get-callbacks and images give it.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -23,6 +23,7 @@ namespace OfficeStandIn
         readonly object addIn;
         readonly XElement customUI;
         readonly Func<object> context;
+        readonly Dictionary<string, object> images = new Dictionary<string, object>();
 
         public Ribbon(object addIn, string ribbonId, string xml, Func<object> context)
         {
@@ -31,6 +32,9 @@ namespace OfficeStandIn
             customUI = XElement.Parse(xml);
             Console.WriteLine("ribbon {0}:", ribbonId);
             if (customUI.Attribute("onLoad") != null) Call(customUI.Attribute("onLoad").Value, this);
+            if (customUI.Attribute("loadImage") != null)
+                foreach (string image in Controls.Select(c => (string)c.Attribute("image")).Where(i => i != null).Distinct())
+                    images[image] = Call(customUI.Attribute("loadImage").Value, image);
             Print();
         }
 
@@ -42,19 +46,20 @@ namespace OfficeStandIn
 
         public void Invalidate() { Print(); }
 
-        public void InvalidateControl(string ControlID) { Print(Find(ControlID)); }
+        /// <summary>A control that the ribbon does not hold has nothing to redraw.</summary>
+        public void InvalidateControl(string ControlID)
+        {
+            if (Holds(ControlID)) Print(Find(ControlID));
+        }
 
         public void Print()
         {
             foreach (XElement control in Controls) Print(control);
         }
 
-        XElement Find(string id)
-        {
-            XElement control = Controls.FirstOrDefault(e => (string)e.Attribute("id") == id);
-            if (control == null) throw new ArgumentException("The ribbon has no control " + id);
-            return control;
-        }
+        public bool Holds(string id) { return Find(id) != null; }
+
+        XElement Find(string id) { return Controls.FirstOrDefault(e => (string)e.Attribute("id") == id); }
 
         RibbonControl Control(XElement control) { return Com.New<RibbonControl>((string)control.Attribute("id"), context()); }
 
@@ -79,8 +84,9 @@ namespace OfficeStandIn
             string line = "  " + control.Name.LocalName + " " + control.Attribute("id").Value + " \"" + Get(control, "getLabel", "label") + "\"";
             object tip = Get(control, "getScreentip", "screentip");
             if (tip != null) line += " tip \"" + tip + "\"";
-            object image = Get(control, "getImage", "imageMso");
-            if (image != null) line += " image " + (image is System.Drawing.Image ? "picture " + ((System.Drawing.Image)image).Width + "x" + ((System.Drawing.Image)image).Height : image);
+            string loaded = (string)control.Attribute("image");
+            object image = loaded != null ? images[loaded] : Get(control, "getImage", "imageMso");
+            if (image != null) line += " image " + (loaded != null ? loaded + " " : "") + (image is System.Drawing.Image ? "picture " + ((System.Drawing.Image)image).Width + "x" + ((System.Drawing.Image)image).Height : image);
             if (control.Attribute("getPressed") != null) line += (bool)Get(control, "getPressed", null) ? " [x]" : " [ ]";
             if (control.Attribute("getText") != null) line += " text \"" + Get(control, "getText", null) + "\"";
             List<string> items = Items(control);

@@ -1,7 +1,6 @@
 // Stand-in for Pyramid's CRM server object (ProgId Pyramid.PBS), which cannot be had: the members the
 // add-in's Pyramid class calls. It prints every event with the values pushed for it, so a run shows what
 // the CRM received. In the Pyramid folder it is started on:
-//   LoginLock.txt                            locks the login; its text is the lock message
 //   contacts.txt, customers.txt, staff.txt   the addresses that the e-mail pickers answer, one a line
 //   Mail\                                    where mails are saved (made when asked for)
 using System;
@@ -48,12 +47,6 @@ namespace PyramidServer
             Print("UnloadServer()");
             folder = null;
         }
-
-        public bool IsLoginLocked(int handle) { return File.Exists(LockFile); }
-
-        public string LockMessage(int handle) { return File.Exists(LockFile) ? File.ReadAllText(LockFile).Trim() : ""; }
-
-        string LockFile { get { return Path.Combine(folder, "LoginLock.txt"); } }
 
         public void SetParent(int handle, IntPtr parentWindow) { }
 
