@@ -9,7 +9,8 @@ namespace PyramidCRMConnect2
 {
     /// <summary>
     /// The installer. With no command line it shows InstallWindow. The help text's command lines:
-    /// /standarduser does the user's part with the current configuration, /simple the whole
+    /// /standarduser does the user's part with the user's configuration, or for a user who has none,
+    /// with the choices of the normal installation done once for some user; /simple the whole
     /// installation for this user alone with the assumed Pyramid folder and the files used where
     /// they are. /admin is the administrator's part, run elevated by ElevatedAdminInstallation.
     /// </summary>
@@ -27,7 +28,7 @@ namespace PyramidCRMConnect2
                         Shutdown(0);
                         return;
                     case "/standarduser":
-                        Configuration.Current().UserInstall();
+                        Configuration.ForStandardUser().UserInstall();
                         Shutdown(0);
                         return;
                     case "/simple":

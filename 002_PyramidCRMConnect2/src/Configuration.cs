@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Text.RegularExpressions;
 using System.Xml.Linq;
 
 namespace PyramidCRMConnect2
@@ -94,6 +95,27 @@ namespace PyramidCRMConnect2
             return configuration;
         }
 
+        /// <summary>
+        /// What /standarduser installs: the user's own configuration, or for a user who has the add-in
+        /// in no program, the choices that the normal installation left under the COM registration.
+        /// </summary>
+        public static Configuration ForStandardUser()
+        {
+            var configuration = Current();
+            if (configuration.UseInOutlook || configuration.UseInWord || configuration.UseInExcel) return configuration;
+            using (RegistryKey server = Registry.ClassesRoot.OpenSubKey(@"CLSID\" + Clsid + @"\InprocServer32"))
+            {
+                if (server != null)
+                {
+                    configuration.UseInOutlook = Convert.ToBoolean(server.GetValue("UseInOutlook", false));
+                    configuration.UseInWord = Convert.ToBoolean(server.GetValue("UseInWord", false));
+                    configuration.UseInExcel = Convert.ToBoolean(server.GetValue("UseInExcel", false));
+                    configuration.ModifyQat = Convert.ToBoolean(server.GetValue("ModifyQat", false));
+                }
+            }
+            return configuration;
+        }
+
         private static bool IsUsedIn(string program)
         {
             using (RegistryKey addIn = Registry.CurrentUser.OpenSubKey(OfficeAddInKey(program)))
@@ -109,7 +131,8 @@ namespace PyramidCRMConnect2
         /// <summary>
         /// The administrator's part: copies the add-in's files to the install folder when CopyFiles
         /// is set, and registers Connect's COM class, in process through the .NET runtime, with the
-        /// Pyramid folder and the update folder that the add-in reads under InprocServer32.
+        /// Pyramid folder and the update folder that the add-in reads under InprocServer32, and the
+        /// choices that /standarduser reads there.
         /// </summary>
         public void AdminInstall()
         {
@@ -147,6 +170,10 @@ namespace PyramidCRMConnect2
                         server.SetValue("PyramidFolder", PyramidFolder);
                         // New versions are put where the installer ran; files used in place are not updated.
                         server.SetValue("UpdateFolder", CopyFiles ? runFolder : "");
+                        server.SetValue("UseInOutlook", UseInOutlook.ToString());
+                        server.SetValue("UseInWord", UseInWord.ToString());
+                        server.SetValue("UseInExcel", UseInExcel.ToString());
+                        server.SetValue("ModifyQat", ModifyQat.ToString());
                     }
                 }
             }
@@ -199,17 +226,33 @@ namespace PyramidCRMConnect2
         }
 
         /// <summary>
-        /// The administrator's part on the command line of an elevated installer, and back.
+        /// The administrator's part on the command line of an elevated installer, and back. Windows
+        /// reads backslashes before a quote as escaping it, so those that end a folder are doubled.
         /// </summary>
         public string ToArguments()
         {
-            return "\"/pyramid=" + PyramidFolder + "\" \"/install=" + InstallFolder + "\" /copy=" + CopyFiles;
+            return Quoted("/pyramid=" + PyramidFolder) + " " + Quoted("/install=" + InstallFolder) + " /copy=" + CopyFiles
+                + " /outlook=" + UseInOutlook + " /word=" + UseInWord + " /excel=" + UseInExcel + " /qat=" + ModifyQat;
+        }
+
+        private static string Quoted(string argument)
+        {
+            return "\"" + Regex.Replace(argument, @"\\+$", m => m.Value + m.Value) + "\"";
         }
 
         public static Configuration FromArguments(IEnumerable<string> arguments)
         {
             var values = arguments.Select(a => a.Split(new[] { '=' }, 2)).ToDictionary(a => a[0], a => a[1]);
-            return new Configuration { PyramidFolder = values["/pyramid"], InstallFolder = values["/install"], CopyFiles = bool.Parse(values["/copy"]) };
+            return new Configuration
+            {
+                PyramidFolder = values["/pyramid"],
+                InstallFolder = values["/install"],
+                CopyFiles = bool.Parse(values["/copy"]),
+                UseInOutlook = bool.Parse(values["/outlook"]),
+                UseInWord = bool.Parse(values["/word"]),
+                UseInExcel = bool.Parse(values["/excel"]),
+                ModifyQat = bool.Parse(values["/qat"])
+            };
         }
     }
 }
