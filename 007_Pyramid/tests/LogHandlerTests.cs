@@ -22,7 +22,7 @@ namespace Pyramid.Tests
                 connection.Open();
                 using (var create = new SqliteCommand(File.ReadAllText(Path.Combine(site, "App_Data", "Log.sql")), connection))
                     create.ExecuteNonQuery();
-                using (var insert = new SqliteCommand("insert into log (id, contenttype, charset, request, response) values (7, 'application/json', 'iso-8859-1', @request, @response)", connection))
+                using (var insert = new SqliteCommand("insert into log (contenttype, charset, request, response) values ('application/json', 'iso-8859-1', @request, @response)", connection))
                 {
                     insert.Parameters.AddWithValue("@request", Request);
                     insert.Parameters.AddWithValue("@response", Response);
@@ -53,7 +53,7 @@ namespace Pyramid.Tests
         [Fact]
         public void RequestLogReturnsStoredRequestAsXmlWithItsCharset()
         {
-            var response = server.Get("RequestLog.axd?id=7");
+            var response = server.Get("RequestLog.axd?id=1");
             Assert.Equal("text/xml; charset=iso-8859-1", response.ContentType);
             Assert.Equal(LogSite.Request, Bytes(response));
         }
@@ -61,7 +61,7 @@ namespace Pyramid.Tests
         [Fact]
         public void ResponseLogReturnsStoredResponseWithItsContentTypeAndCharset()
         {
-            var response = server.Get("ResponseLog.axd?id=7");
+            var response = server.Get("ResponseLog.axd?id=1");
             Assert.Equal("application/json; charset=iso-8859-1", response.ContentType);
             Assert.Equal(LogSite.Response, Bytes(response));
         }
