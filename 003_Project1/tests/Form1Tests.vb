@@ -13,6 +13,12 @@ Public Class Form1Tests
         Return Desktop.StartForm()
     End Function
 
+    ' Pyramid sends message to the program's listen port: 1 when the program answered.
+    Private Shared Function SendFromPyramid(ByVal listenPort As Integer, ByVal message As String) As Integer
+        Dim answer As String = Nothing
+        Return pytcp.PyTCP.SendPyMessage("127.0.0.1", listenPort, message & vbCrLf, True, answer)
+    End Function
+
     <Fact>
     Public Sub RingingLineWithTyp1SendsCallerToPyramid()
         Using pyramid As New PyramidListener()
@@ -56,8 +62,7 @@ Public Class Form1Tests
             Dim listenPort As Integer = Desktop.FreePort()
             Dim form As Project1.Form1 = StartInNormalMode("Typ 1", pyramid, listenPort)
             Try
-                Dim answer As String = Nothing
-                Assert.Equal(1, pytcp.PyTCP.SendPyMessage("127.0.0.1", listenPort, "CTI_CALL:0812345" & vbCrLf, True, answer))
+                Assert.Equal(1, SendFromPyramid(listenPort, "CTI_CALL:0812345"))
                 Assert.True(Desktop.WaitFor(Function() form.etLine1.CallConnectedIDNumber = "0812345"))
                 Assert.Equal("0812345", Desktop.Run(Function() form.TextNumberReceived.Text))
                 Assert.Equal(1, Desktop.Run(Function() form.etLine1.CallOrigin))
@@ -100,8 +105,7 @@ Public Class Form1Tests
             Assert.Equal("4711", Desktop.Run(Function() form.textPyPort.Text))
             Assert.Equal("Stand-in line 1", Desktop.Run(Function() CStr(form.TAPIDevice.SelectedItem)))
             Assert.True(Desktop.Run(Function() form.etLine1.DeviceActive))
-            Dim answer As String = Nothing
-            Assert.Equal(1, pytcp.PyTCP.SendPyMessage("127.0.0.1", listenPort, "CTI_SHOW" & vbCrLf, True, answer))
+            Assert.Equal(1, SendFromPyramid(listenPort, "CTI_SHOW"))
             Assert.True(Desktop.WaitFor(Function() form.Visible))
         Finally
             Desktop.CloseForm(form)
@@ -127,10 +131,9 @@ Public Class Form1Tests
             Dim listenPort As Integer = Desktop.FreePort()
             Dim form As Project1.Form1 = StartInNormalMode("Typ 1", pyramid, listenPort)
             Try
-                Dim answer As String = Nothing
-                pytcp.PyTCP.SendPyMessage("127.0.0.1", listenPort, "CTI_SHOW" & vbCrLf, True, answer)
+                SendFromPyramid(listenPort, "CTI_SHOW")
                 Assert.True(Desktop.WaitFor(Function() form.Visible))
-                pytcp.PyTCP.SendPyMessage("127.0.0.1", listenPort, "CTI_MINIMIZE" & vbCrLf, True, answer)
+                SendFromPyramid(listenPort, "CTI_MINIMIZE")
                 Assert.True(Desktop.WaitFor(Function() Not form.Visible))
             Finally
                 Desktop.CloseForm(form)
@@ -170,8 +173,7 @@ Public Class Form1Tests
                     Assert.NotNull(shown)
                     If shown = "line: call from 0701234567" Then Exit Do
                 Loop
-                Dim answer As String = Nothing
-                Assert.Equal(1, pytcp.PyTCP.SendPyMessage("127.0.0.1", 7890, "CTI_QUIT" & vbCrLf, True, answer))
+                Assert.Equal(1, SendFromPyramid(7890, "CTI_QUIT"))
                 Assert.True(program.WaitForExit(20000))
             Finally
                 If Not program.HasExited Then program.Kill()
