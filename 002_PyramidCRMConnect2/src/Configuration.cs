@@ -18,6 +18,7 @@ namespace PyramidCRMConnect2
     {
         private const string Clsid = "{92681D91-A75E-4ECC-B06C-19E01FC36C30}";
         private const string ProgId = "PyramidCRMConnect2.Connect";
+        private const string ServerKey = @"CLSID\" + Clsid + @"\InprocServer32";
         private const string AddInFile = "PyramidCRMConnect2.dll";
         private static readonly string[] OfficePrograms = { "Outlook", "Word", "Excel" };
         private static readonly string[] QatButtons = { "Login", "CopyToPyramid", "Calendar", "NewActivity", "SearchContact", "ContactCentral", "CustomerCentral" };
@@ -78,7 +79,7 @@ namespace PyramidCRMConnect2
         public static Configuration Current()
         {
             var configuration = new Configuration();
-            using (RegistryKey server = Registry.ClassesRoot.OpenSubKey(@"CLSID\" + Clsid + @"\InprocServer32"))
+            using (RegistryKey server = Registry.ClassesRoot.OpenSubKey(ServerKey))
             {
                 if (server != null)
                 {
@@ -103,7 +104,7 @@ namespace PyramidCRMConnect2
         {
             var configuration = Current();
             if (configuration.UseInOutlook || configuration.UseInWord || configuration.UseInExcel) return configuration;
-            using (RegistryKey server = Registry.ClassesRoot.OpenSubKey(@"CLSID\" + Clsid + @"\InprocServer32"))
+            using (RegistryKey server = Registry.ClassesRoot.OpenSubKey(ServerKey))
             {
                 if (server != null)
                 {

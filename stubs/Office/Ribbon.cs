@@ -49,7 +49,8 @@ namespace OfficeStandIn
         /// <summary>A control that the ribbon does not hold has nothing to redraw.</summary>
         public void InvalidateControl(string ControlID)
         {
-            if (Holds(ControlID)) Print(Find(ControlID));
+            XElement control = Find(ControlID);
+            if (control != null) Print(control);
         }
 
         public void Print()
