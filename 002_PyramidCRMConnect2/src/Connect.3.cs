@@ -299,7 +299,7 @@ namespace PyramidCRMConnect2
         private string ConstructHtml(dynamic item)
         {
             string originalResult = item.HTMLBody;
-            MatchCollection matches = Regex.Matches(originalResult, @"\<img .*? src=(\""|')cid\:(.*?)(\""|').*?>", RegexOptions.IgnoreCase);
+            MatchCollection matches = Regex.Matches(originalResult, @"\<img (?:.*? )?src=(\""|')cid\:(.*?)(\""|').*?>", RegexOptions.IgnoreCase);
             // With no inline image references the body is returned as it is, without reading any
             // attachments.
             if (matches.Count==0) return originalResult;
@@ -309,7 +309,11 @@ namespace PyramidCRMConnect2
             // Count.
             for (int i = 1; i <= attachmentCount; i++)
             {
-                string cid = item.Attachments[i].PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x3712001E");
+                string cid;
+                // An attachment without a content id, such as an ordinary attached file, is no
+                // inline image.
+                try { cid = item.Attachments[i].PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x3712001E"); }
+                catch (System.Runtime.InteropServices.COMException) { continue; }
                 // Only the first attachment is kept for each content id, and the key is the id
                 // without "cid:", the same form as regex group 2.
                 if (!cids.ContainsKey(cid)) cids.Add(cid, i);

@@ -48,6 +48,8 @@ namespace PyramidCRMConnect2
                 object COM = Activator.CreateComInstanceFrom(dll, "PyramidCRMConnect2.Connect").Unwrap();
                 IntPtr d = Marshal.GetIDispatchForObject(COM);
                 IntPtr d2 = Marshal.GetIUnknownForObject(COM);
+                Marshal.Release(d);
+                Marshal.Release(d2);
                 ret += "2. Ok\n\n";
             }
             catch (Exception ex)
@@ -62,6 +64,7 @@ namespace PyramidCRMConnect2
                 Type type = Type.GetTypeFromCLSID(CLSID_PyramidCRMConnect, true);
                 object COM = Activator.CreateInstance(type);
                 IntPtr d2 = Marshal.GetIUnknownForObject(COM);
+                Marshal.Release(d2);
                 ret += "3. Ok\n\n";
             }
             catch (Exception ex)

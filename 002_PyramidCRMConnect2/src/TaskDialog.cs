@@ -926,9 +926,11 @@ namespace PyramidCRMConnect2
 
             // The log name here must match sLog, the log the source was registered to. Every entry
             // written from this method is logged as Information.
-            EventLog eventLog = new EventLog("Application");
-            eventLog.Source = sSource;
-            eventLog.WriteEntry(message, EventLogEntryType.Information);
+            using (EventLog eventLog = new EventLog("Application"))
+            {
+                eventLog.Source = sSource;
+                eventLog.WriteEntry(message, EventLogEntryType.Information);
+            }
         }
     }
 }

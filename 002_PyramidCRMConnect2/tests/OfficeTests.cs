@@ -26,13 +26,14 @@ namespace PyramidCRMConnect2.Tests
         public void CopyToPyramidOfReceivedMailPushesItsFields()
         {
             Start("Outlook");
-            MailItem mail = host.ReceiveMail("anna@kund.se", "me@firma.se", "Offert", "<p><img width=1 src=\"cid:logo\"></p>");
+            MailItem mail = host.ReceiveMail("anna@kund.se", "me@firma.se", "Offert", "<p><img width=1 src=\"cid:logo\"><img src=\"cid:logo\"></p>");
+            mail.Attachments.Add(new Attachment(null, new byte[] { 9 }));
             mail.Attachments.Add(new Attachment("logo", new byte[] { 1, 2, 3 }));
 
             string output = Do(() => host.Click("CopyToPyramid"));
 
             string msg = Directory.GetFiles(Path.Combine(PyramidFolder, "Mail"), "*.msg").Single();
-            Assert.Contains("pbs: ActivityFromMail(\"" + mail.EntryId + "\", \"anna@kund.se\", \"Offert\", \"<p><img width=1 src=\"data:;base64,AQID\"></p>\", \"" + msg + "\", False)", output);
+            Assert.Contains("pbs: ActivityFromMail(\"" + mail.EntryId + "\", \"anna@kund.se\", \"Offert\", \"<p><img width=1 src=\"data:;base64,AQID\"><img src=\"data:;base64,AQID\"></p>\", \"" + msg + "\", False)", output);
             Assert.Contains("Subject: Offert", File.ReadAllText(msg));
         }
 

@@ -145,7 +145,7 @@ Partial Friend Class Form1
 
         If forcestamp Then
             If leadingchar Then
-                w.Write("##")
+                If gLogtoFile Then w.Write("##")
                 TextStatus.AppendText("##")
             End If
 
@@ -406,8 +406,9 @@ Partial Friend Class Form1
 
         End If
 
-        ' This is cleared on every run, so the check above can only succeed on the first call.
-        startuptest = False
+        ' This is cleared by the run that tried to open the line, so the check above can only succeed
+        ' on the first open; a nested run from unchecking the box leaves it to the outer run.
+        If wasContructing Then startuptest = False
 
     End Sub
 

@@ -524,9 +524,9 @@ Partial Friend Class Form1
 		myKey = Registry.CurrentUser.OpenSubKey("SOFTWARE", True)
 		
 		' Create new subkey, if it does not already exist
-		myKey.CreateSubKey("Fenbezo\Pyramid CTI\Settings")
+		myKey.CreateSubKey("Fenbezo\Pyramid CTI\Settings").Close()
 		' The key is reopened below with write access through the full path, since CreateSubKey's
-		' returned key is not kept.
+		' returned key is closed at once.
 		myKey.Close()
 		
 		myKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Fenbezo\Pyramid CTI\Settings", True)
@@ -654,6 +654,7 @@ Partial Friend Class Form1
             ' Set through CheckState: Mono raises CheckStateChanged only for a CheckState change.
             CheckActive.CheckState = If(CBool(myKey.GetValue("CheckActive")), CheckState.Checked, CheckState.Unchecked)
 			RegCheckActive = CheckActive.Checked
+			myKey.Close()
 			
 			' Lock and Timer1 are changed only when saved settings were found.
 			CheckBoxLock.CheckState = System.Windows.Forms.CheckState.Checked

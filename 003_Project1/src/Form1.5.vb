@@ -42,7 +42,7 @@ Partial Friend Class Form1
 		End If
 
 		'Default the first device
-		TAPIDevice.SelectedIndex = 0
+		If TAPIDevice.Items.Count > 0 Then TAPIDevice.SelectedIndex = 0
         Typ.SelectedIndex = 0 ' typ1
         LoadFromRegistry()
 

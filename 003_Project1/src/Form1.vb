@@ -113,12 +113,11 @@ Partial Friend Class Form1
     Dim contactsent As Boolean = True
     ''' <summary>
     ''' Field initializers run on every construction, before InitializeComponent. OpenOrCreate keeps
-    ''' an existing file and starts at position 0, so new writes overwrite earlier bytes from the
-    ''' start instead of appending. The stream is opened for writing and shares only read access, so
-    ''' a second Form1 or another process opening the same file for writing gets an IOException
-    ''' here.
+    ''' an existing file and starts at position 0; logging seeks to its end when it is switched on.
+    ''' The stream shares read and write access, so a second Form1 or another copy of the program
+    ''' opens the same file too.
     ''' </summary>
-    Dim fs As System.IO.FileStream = New System.IO.FileStream(System.Environment.GetEnvironmentVariable("TEMP") & "\\CTI_logfile.txt", System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.ReadWrite)
+    Dim fs As System.IO.FileStream = New System.IO.FileStream(System.Environment.GetEnvironmentVariable("TEMP") & "\\CTI_logfile.txt", System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.ReadWrite, System.IO.FileShare.ReadWrite)
     ''' <summary>
     ''' StreamWriter buffers its output, so text reaches the file only when it is flushed or closed.
     ''' </summary>

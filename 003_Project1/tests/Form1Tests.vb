@@ -56,20 +56,26 @@ Public Class Form1Tests
         End Using
     End Sub
 
+    ' Another copy of the program opens the log file meanwhile; with logging off the call leaves it empty.
     <Fact>
     Public Sub CtiCallFromPyramidDialsTheNumber()
+        Dim logFile As String = Environment.GetEnvironmentVariable("TEMP") & "\\CTI_logfile.txt"
+        File.Delete(logFile)
         Using pyramid As New PyramidListener()
             Dim listenPort As Integer = Desktop.FreePort()
             Dim form As Project1.Form1 = StartInNormalMode("Typ 1", pyramid, listenPort)
             Try
-                Assert.Equal(1, SendFromPyramid(listenPort, "CTI_CALL:0812345"))
-                Assert.True(Desktop.WaitFor(Function() form.etLine1.CallConnectedIDNumber = "0812345"))
-                Assert.Equal("0812345", Desktop.Run(Function() form.TextNumberReceived.Text))
-                Assert.Equal(1, Desktop.Run(Function() form.etLine1.CallOrigin))
+                Using otherCopy As New FileStream(logFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Assert.Equal(1, SendFromPyramid(listenPort, "CTI_CALL:0812345"))
+                    Assert.True(Desktop.WaitFor(Function() form.etLine1.CallConnectedIDNumber = "0812345"))
+                    Assert.Equal("0812345", Desktop.Run(Function() form.TextNumberReceived.Text))
+                    Assert.Equal(1, Desktop.Run(Function() form.etLine1.CallOrigin))
+                End Using
             Finally
                 Desktop.CloseForm(form)
             End Try
         End Using
+        Assert.Equal(0L, New FileInfo(logFile).Length)
     End Sub
 
     <Fact>

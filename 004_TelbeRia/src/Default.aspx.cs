@@ -66,7 +66,7 @@ namespace TelbeRia
             else
             {
                 //it is not the user file, so get the file and see if there is a canonical folder by the same name
-                sCo = sFile.Substring(0, sFile.IndexOf("/"));
+                sCo = sFile.Split('/')[0];
                 if (!Directory.Exists(m_sTickerPath + dirSep + m_sSign + dirSep + sCo))
                 {
                     SendError("Query", "Specified company does not exist");

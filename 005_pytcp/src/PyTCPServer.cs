@@ -37,9 +37,9 @@ namespace pytcp
 
 
         /// <summary>
-        /// Reads until no more bytes are waiting. Only the data that has arrived before the buffer
-        /// drains is returned, so a message split across late packets may come back in parts. A
-        /// closed stream makes Read return 0 and ends the loop.
+        /// Reads until no more bytes are waiting and the message ends with its line break, so a
+        /// message split across late packets comes back whole. A closed stream makes Read return 0
+        /// and ends the loop.
         /// </summary>
         private static string ReadAllFromStream( NetworkStream myNetworkStream )
         {
@@ -60,7 +60,7 @@ namespace pytcp
                     myCompleteMessage.AppendFormat( "{0}", Encoding.ASCII.GetString( readBuffer, 0, numberOfBytesRead ) );
 
                 }
-                while ( myNetworkStream.DataAvailable );
+                while ( myNetworkStream.DataAvailable || ( numberOfBytesRead > 0 && !myCompleteMessage.ToString().EndsWith( "\n" ) ) );
 
                 return myCompleteMessage.ToString();
             }
@@ -122,19 +122,21 @@ namespace pytcp
         /// </summary>
         public static int SendPyMessage( string addr, int port, string sMessage, bool wait4Answer, out string sAnswer )
         {
+            TcpClient client = null;
             try
             {
                 // Create a TcpClient.
                 // Note, for this client to work you need to have a TcpServer
                 // connected to the same address as specified by the server, port
                 // combination.
-                TcpClient client = new TcpClient( addr, port );
+                client = new TcpClient( addr, port );
 
                 NetworkStream stream = client.GetStream();
 
 
-                // The result is ignored, so a failed write still goes on to read and returns 1.
-                SendMessageToStream( stream, sMessage );
+                // A failed write ends in the catch below and returns 0.
+                if ( SendMessageToStream( stream, sMessage ) != 0 )
+                    throw new IOException( "The message could not be sent" );
 
                 if ( wait4Answer )
                 {
@@ -162,6 +164,7 @@ namespace pytcp
             }
             catch
             {
+                if ( client != null ) client.Close();
                 sAnswer = "";
                 return 0;
             }
@@ -246,7 +249,8 @@ namespace pytcp
 
                     String inBuf;
 
-                    PyTCP.GetPyMessage( tcpCl, out inBuf );
+                    if ( PyTCP.GetPyMessage( tcpCl, out inBuf ) != 0 )
+                        throw new IOException( "The message could not be read" );
 
 
                     // The reply is sent before the event is raised, so the sender gets "ok"
@@ -273,6 +277,7 @@ namespace pytcp
                 {
                     try
                     {
+                        ( (TcpClient)o ).Close();
                         log( "HandleClient ERROR " + e.Message );
                     }
                     catch

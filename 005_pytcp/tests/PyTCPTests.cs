@@ -1,5 +1,6 @@
 using System.Net;
 using System.Net.Sockets;
+using System.Text;
 using System.Threading;
 using pytcp;
 using Xunit;
@@ -31,6 +32,27 @@ namespace pytcp.Tests
             Assert.Equal("ok\r\n", answer);
             Assert.True(received.Wait(5000));
             Assert.Equal("CTI_RECV:0701234567\r\n", text);
+            server.Stop();
+        }
+
+        [Fact]
+        public void MessageArrivingInTwoPartsRaisesOneEventWithAll()
+        {
+            int port = FreePort();
+            var server = new PyTCP.PyTCPServer(port);
+            var received = new ManualResetEventSlim();
+            string text = null;
+            server.PyTCPServerEvent += (s, ev) => { text = ev.ReceivedMessage; received.Set(); };
+
+            using (var client = new TcpClient("127.0.0.1", port))
+            {
+                var stream = client.GetStream();
+                stream.Write(Encoding.ASCII.GetBytes("CTI_"), 0, 4);
+                Thread.Sleep(300);
+                stream.Write(Encoding.ASCII.GetBytes("CALL:0812345\r\n"), 0, 14);
+                Assert.True(received.Wait(5000));
+            }
+            Assert.Equal("CTI_CALL:0812345\r\n", text);
             server.Stop();
         }
 

@@ -86,6 +86,7 @@ namespace PyXML2Word
                     openKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(key);
                     openKeyTarget = Program.HKLM;
                 }
+                using (openKey)
                 if (openKey != null)
                 {
                     if (contains)
@@ -118,7 +119,7 @@ namespace PyXML2Word
             {
             }
 
-            return true;
+            return false;
         }
 
         /// <summary>
@@ -780,6 +781,7 @@ namespace PyXML2Word
             int height = Convert.ToInt32(
                 Math.Round(image.Width * mmPerPixelYt100,
                     MidpointRounding.AwayFromZero));
+            image.Dispose();
             
             // Size takes (Width, Height), so the final size is Width = image.Width *
             // mmPerPixelYt100 and Height = image.Height * mmPerPixelXt100. For example, a 200 px

@@ -16,7 +16,8 @@ namespace Pyramid
 					cmd.Parameters.AddWithValue("@id", id);
 					using (var r = cmd.ExecuteReader())
 					{
-						r.Read();
+						if (!r.Read())
+							throw new HttpException(404, "No log entry " + id);
 						contenttype = r.GetString(0);
 						charset = r.GetString(1);
 						var val = r.GetSqlBinary(2);

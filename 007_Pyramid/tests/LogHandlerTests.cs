@@ -67,10 +67,10 @@ namespace Pyramid.Tests
         }
 
         [Fact]
-        public void IdWithNoRowAnswersAnError()
+        public void IdWithNoRowAnswersNotFound()
         {
             var response = server.Get("RequestLog.axd?id=8");
-            Assert.Equal(HttpStatusCode.InternalServerError, response.StatusCode);
+            Assert.Equal(HttpStatusCode.NotFound, response.StatusCode);
             response.Close();
         }
     }

@@ -73,7 +73,7 @@ namespace WebServiceSetup
 
 			ApplicationComboBox.Text = "/pyramid";
 
-			string webConfig = Path.Combine(InstallFolderBox.Text, "Web.config");
+			string webConfig = Path.Combine(Environment.ExpandEnvironmentVariables(InstallFolderBox.Text), "Web.config");
 			if (File.Exists(webConfig))
 				GetSettings(webConfig);
 			else
@@ -193,11 +193,14 @@ namespace WebServiceSetup
 						aspnet_regiis.StartInfo.RedirectStandardError = true;
 						aspnet_regiis.StartInfo.CreateNoWindow = true;
 						aspnet_regiis.Start();
+						// Both outputs are read while the tool runs, so a full pipe cannot stop it;
+						// they are shown in the error details on failure.
+						var error = aspnet_regiis.StandardError.ReadToEndAsync();
+						string output = aspnet_regiis.StandardOutput.ReadToEnd();
 						aspnet_regiis.WaitForExit();
-						// Output is read only on failure, to show it in the error details.
 						if (aspnet_regiis.ExitCode != 0)
 						{
-							TaskDialog.ShowError("Fel vid registrering av ASP.NET 4.", aspnet_regiis.StartInfo.FileName + " " + aspnet_regiis.StartInfo.Arguments + "\nreturnerade felkod " + aspnet_regiis.ExitCode + ".", aspnet_regiis.StandardOutput.ReadToEnd() + "\n\n" + aspnet_regiis.StandardError.ReadToEnd(), "Installation av Pyramid webbtjänst");
+							TaskDialog.ShowError("Fel vid registrering av ASP.NET 4.", aspnet_regiis.StartInfo.FileName + " " + aspnet_regiis.StartInfo.Arguments + "\nreturnerade felkod " + aspnet_regiis.ExitCode + ".", output + "\n\n" + error.Result, "Installation av Pyramid webbtjänst");
 							return;
 						}
 					}
@@ -566,7 +569,7 @@ namespace WebServiceSetup
 
 		private void InstallFolderBox_TextChanged(object sender, TextChangedEventArgs e)
 		{
-			string webConfig = Path.Combine(InstallFolderBox.Text, "Web.config");
+			string webConfig = Path.Combine(Environment.ExpandEnvironmentVariables(InstallFolderBox.Text), "Web.config");
 			// GetSettings runs on every edit, but only when the folder holds a Web.config. Windows
 			// paths are case-insensitive, so "Web.config" and "web.config" are the same file.
 			if (File.Exists(webConfig))

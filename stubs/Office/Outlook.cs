@@ -314,7 +314,7 @@ namespace OfficeStandIn
         public Attachment(string contentId, byte[] data)
         {
             PropertyAccessor = new PropertyAccessor(name =>
-                name.EndsWith("0x3712001E") ? contentId : name.EndsWith("0x37010102") ? (object)data : throw new COMException("No property " + name));
+                name.EndsWith("0x3712001E") && contentId != null ? contentId : name.EndsWith("0x37010102") ? (object)data : throw new COMException("No property " + name));
         }
 
         public PropertyAccessor PropertyAccessor { get; }
