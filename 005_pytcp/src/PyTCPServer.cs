@@ -60,7 +60,7 @@ namespace pytcp
                     myCompleteMessage.AppendFormat( "{0}", Encoding.ASCII.GetString( readBuffer, 0, numberOfBytesRead ) );
 
                 }
-                while ( myNetworkStream.DataAvailable || ( numberOfBytesRead > 0 && !myCompleteMessage.ToString().EndsWith( "\n" ) ) );
+                while ( myNetworkStream.DataAvailable || ( numberOfBytesRead > 0 && readBuffer[numberOfBytesRead - 1] != '\n' ) );
 
                 return myCompleteMessage.ToString();
             }
