@@ -101,8 +101,7 @@ namespace pytcp
 
             try
             {
-                Byte[] sendBytes = new Byte[smess.Length];
-                sendBytes = Encoding.ASCII.GetBytes( smess );
+                Byte[] sendBytes = Encoding.ASCII.GetBytes( smess );
 
                 ns.Write( sendBytes, 0, smess.Length );
 
