@@ -23,8 +23,8 @@ namespace TelbeRia
             {
                 bKey[i] = (byte) key[i];
             }
-            DoCrypt(null, key.Length, 0);
-            DoCrypt(bKey, key.Length, 0);
+            DoCrypt(null, key.Length, CR_ENCRYPT);
+            DoCrypt(bKey, key.Length, CR_ENCRYPT);
         }
 
         private long mod224(long val)
@@ -61,13 +61,13 @@ namespace TelbeRia
                         lKey ^= 4235265;
                     }
 
-                    x = mod224((int)(lKey % 224) - (x - 32)) + 32;
+                    x = mod224(lKey % 224 - (x - 32)) + 32;
                     if (++iSalt >= 20857) iSalt = 0;
                     lKey += lKey + x + bptr[iCount] + iSalt;
-                    if (decrypt == 1)
-                        lKey += (long) x;
+                    if (decrypt == CR_DECRYPT)
+                        lKey += x;
                     else
-                        lKey += (long) bptr[iCount];
+                        lKey += bptr[iCount];
                 }
                 bptr[iCount] = (byte)x;
                 iCount++;

@@ -241,30 +241,29 @@ namespace TelbeRia
 
             //push it in a byte array
             System.Text.Encoding winEnc = System.Text.Encoding.GetEncoding("iso-8859-1");
-            byte[] a1 = winEnc.GetBytes(str);
-            int nLen = a1.Length;
-            crypt.DoCrypt(a1, nLen, 0);
+            byte[] aBytes = winEnc.GetBytes(str);
+            int nLen = aBytes.Length;
+            crypt.DoCrypt(aBytes, nLen, Crypt.CR_ENCRYPT);
 
             //encrypt multiple times if there is more than 1 character
             if (nLen > 1)
             {
                 //reverse contents of string
-                byte byTmpr32;
+                byte byTmp;
                 for (int i = 0; i < nLen / 2; i++)
                 {
-                    byTmpr32 = a1[nLen - i - 1];
-                    a1[nLen - i - 1] = a1[i];
-                    a1[i] = byTmpr32;
+                    byTmp = aBytes[nLen - i - 1];
+                    aBytes[nLen - i - 1] = aBytes[i];
+                    aBytes[i] = byTmp;
                 }
 
                 //crypt the byte array again
                 crypt = new Crypt(newKey.ToCharArray());
-                crypt.DoCrypt(a1, nLen, 0);
+                crypt.DoCrypt(aBytes, nLen, Crypt.CR_ENCRYPT);
             }
 
             //push the byte array into a string
-            string resultString = winEnc.GetString(a1);
-            return resultString;
+            return winEnc.GetString(aBytes);
         }
 
         protected string CryptString(string str, int nKey, int nFlags)
@@ -272,7 +271,7 @@ namespace TelbeRia
             //change the encoding to iso-8859-1
             Encoding unicode = System.Text.Encoding.Unicode;
             Encoding winEnc = System.Text.Encoding.GetEncoding("iso-8859-1");
-            byte[] a1 = Encoding.Convert(unicode, winEnc, unicode.GetBytes(str));
+            byte[] aInput = Encoding.Convert(unicode, winEnc, unicode.GetBytes(str));
 
             //create offset array
 	        byte[] aOffsetArray = {1, 5, 3, 86, 35, 10, 44, 97, 2, 55, 77, 49, 12, 74, 2, 84, 99, 3, 92, 31, 73,32, 11, 65, 53, 27};
@@ -282,8 +281,8 @@ namespace TelbeRia
 
             // iterate over the string to change its contents
             int i;
-            byte[] a2 = new byte[a1.Length];
-            for (i=0; i<a1.Length; i++)
+            byte[] aOutput = new byte[aInput.Length];
+            for (i=0; i<aInput.Length; i++)
             { 
                 //increment index
 	            nIndex = (nIndex + 1) % aOffsetArray.Length;
@@ -291,17 +290,17 @@ namespace TelbeRia
 	            //modify character and store it in output buffer
 	            if ((nFlags & 1) == 1)
                 {
-                    a2[i] = (byte)((int)a1[i] - (int)aOffsetArray[nIndex]);
+                    aOutput[i] = (byte)(aInput[i] - aOffsetArray[nIndex]);
                     
                 }
 	            else
                 {
-		            a2[i] = (byte)((int)a1[i] + (int)aOffsetArray[nIndex]);
+		            aOutput[i] = (byte)(aInput[i] + aOffsetArray[nIndex]);
                 }
             }
 
             //return output buffer
-            return winEnc.GetString(a2);
+            return winEnc.GetString(aOutput);
         }
     }
 }
