@@ -8,20 +8,19 @@ namespace Pyramid
 	{
 		protected byte[] GetBytes(string column, int id, out string contenttype, out string charset)
 		{
-			using (var c = new SqlCeConnection(Properties.Settings.Default.ConnectionString))
+			using (var connection = new SqlCeConnection(Properties.Settings.Default.ConnectionString))
 			{
-				c.Open();
-				using (var cmd = new SqlCeCommand("select contenttype, charset, " + column + " from log where id=@id", c))
+				connection.Open();
+				using (var cmd = new SqlCeCommand("select contenttype, charset, " + column + " from log where id=@id", connection))
 				{
 					cmd.Parameters.AddWithValue("@id", id);
-					using (var r = cmd.ExecuteReader())
+					using (var reader = cmd.ExecuteReader())
 					{
-						if (!r.Read())
+						if (!reader.Read())
 							throw new HttpException(404, "No log entry " + id);
-						contenttype = r.GetString(0);
-						charset = r.GetString(1);
-						var val = r.GetSqlBinary(2);
-						return val.Value;
+						contenttype = reader.GetString(0);
+						charset = reader.GetString(1);
+						return reader.GetSqlBinary(2).Value;
 					}
 				}
 			}
