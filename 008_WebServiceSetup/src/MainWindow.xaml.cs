@@ -209,8 +209,8 @@ namespace WebServiceSetup
 				// Give IIS_IUSRS read right to (%SystemRoot%)\temp so installation files can be unpacked there                             
 				DirectoryInfo info = new DirectoryInfo(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Windows), "Temp"));
 				DirectorySecurity folderAccess = info.GetAccessControl();
-				SecurityIdentifier netWork = new SecurityIdentifier("S-1-5-32-568"); // Use well-known security ID:s so it work in all languages. See http://support.microsoft.com/kb/243330/en-us or http://en.wikipedia.org/wiki/Security_Identifier#Well-known_SIDs
-				FileSystemAccessRule rule = new FileSystemAccessRule(netWork, FileSystemRights.ReadData, AccessControlType.Allow);
+				SecurityIdentifier iisUsers = new SecurityIdentifier("S-1-5-32-568"); // Use well-known security ID:s so it work in all languages. See http://support.microsoft.com/kb/243330/en-us or http://en.wikipedia.org/wiki/Security_Identifier#Well-known_SIDs
+				FileSystemAccessRule rule = new FileSystemAccessRule(iisUsers, FileSystemRights.ReadData, AccessControlType.Allow);
 				folderAccess.SetAccessRule(rule);
 				// SetAccessRule replaces any existing Allow rule for this group on the folder
 				// instead of adding a second one.
