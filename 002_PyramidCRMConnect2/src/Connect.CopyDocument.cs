@@ -28,7 +28,7 @@ public partial class Connect : Extensibility.IDTExtensibility2, Microsoft.Office
                 }
                 else if (Application.Name.ToLower().Contains("excel"))
                 {
-                    var wb = Application.ActiveWorkbook;
+                    var workbook = Application.ActiveWorkbook;
 
                     var prevCulture = System.Threading.Thread.CurrentThread.CurrentCulture;
                     int langSetting = Application.LanguageSettings.LanguageID[(int)Microsoft.Office.Core.MsoAppLanguageID.msoLanguageIDInstall];
@@ -38,7 +38,7 @@ public partial class Connect : Extensibility.IDTExtensibility2, Microsoft.Office
                     System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo(langSetting);
                     try
                     {
-                        if (!wb.Saved || wb.Path == "")
+                        if (!workbook.Saved || workbook.Path == "")
                         {
                             var dialog = Application.Dialogs[5];
                             // Excel's Show returns a boolean rather than Word's -1 for OK.
@@ -52,11 +52,11 @@ public partial class Connect : Extensibility.IDTExtensibility2, Microsoft.Office
 
                     // FullName is read after the dialog so the path the file was just saved under
                     // is used.
-                    pyramid.CopyDocNoReference(GetActiveWindow(), wb.FullName);
+                    pyramid.CopyDocNoReference(GetActiveWindow(), workbook.FullName);
                 }
                 else
                     throw new Exception("Okänt applikationsnamn: " + Application.Name);
-            };
+            }
         }
         catch (Exception ex)
         {

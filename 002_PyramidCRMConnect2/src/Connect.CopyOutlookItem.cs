@@ -42,17 +42,17 @@ namespace PyramidCRMConnect2
             {
                 case 43 /*olMail*/:
                 case 45 /*olPost*/:
-                    string o;
+                    string emailDefaultPath;
                     // If no default path is given, nothing is saved or copied.
-                    if (!pyramid.GetEmailDefaultPath(window, out o)) return;
+                    if (!pyramid.GetEmailDefaultPath(window, out emailDefaultPath)) return;
                     // A unique file name keeps SaveAs from overwriting a message saved earlier in
                     // the same folder.
-                    string f = CreateUniqueEmptyMsgFile(o);
-                    ((dynamic)item).SaveAs(f);
+                    string msgFile = CreateUniqueEmptyMsgFile(emailDefaultPath);
+                    item.SaveAs(msgFile);
                     // Recipient addresses are joined with ";", so an item with no recipients
                     // passes an empty string.
                     string sTo = string.Join(";", GetEmailAddresses(item));
-                    pyramid.CopyMail(window, sTo, item.EntryId, item.Subject, ConstructHtml(item), f, IsInSentMailFolder(item));
+                    pyramid.CopyMail(window, sTo, item.EntryId, item.Subject, ConstructHtml(item), msgFile, IsInSentMailFolder(item));
                     break;
                 case 48 /*olTask*/:
                     string importance = "";
@@ -66,16 +66,16 @@ namespace PyramidCRMConnect2
                         case 0/*olImportanceLow*/:
                             importance = "L"; break;
                     }
-                    string p = item.EntryId;
+                    string entryId = item.EntryId;
                     string subject = item.Subject;
                     string body = item.Body;
                     DateTime startDate = item.StartDate;
                     // Outlook stores "no date" as 1 Jan 4501, so a task without a start date is
                     // passed on as default(DateTime) rather than that sentinel.
                     if (startDate == new DateTime(4501, 1, 1))
-                        pyramid.CopyTask(window, p, subject, body, importance, new DateTime());
+                        pyramid.CopyTask(window, entryId, subject, body, importance, new DateTime());
                     else
-                        pyramid.CopyTask(window, p, subject, body, importance, startDate);
+                        pyramid.CopyTask(window, entryId, subject, body, importance, startDate);
                     break;
                 case 26 /*olAppoinment*/:
                     string appImportance = "";

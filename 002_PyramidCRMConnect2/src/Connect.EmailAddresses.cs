@@ -11,40 +11,40 @@ namespace PyramidCRMConnect2
         /// <summary>
         /// Returns an empty list for notes and any unlisted item class, never null.
         /// </summary>
-        private List<string> GetEmailAddresses(object item)
+        private List<string> GetEmailAddresses(dynamic item)
         {
             List<string> emails = new List<string>();
-            switch ((int)(item as dynamic).Class)
+            switch ((int)item.Class)
             {
                 // 43 (Microsoft Outlook Mail Item)
                 // 45 (Microsoft Outlook Post Item)
                 case 43:
                 case 45:
-                    dynamic inMail = null;
+                    dynamic addressEntry = null;
 
                     // For received mail and for every post item, the sender is used. For mail in
                     // the sent folder, the first recipient is used instead.
-                    if (!IsInSentMailFolder(item as dynamic) || (item as dynamic).Class == 45)
+                    if (!IsInSentMailFolder(item) || item.Class == 45)
                     {
-                        if ((item as dynamic).SenderEmailType.ToUpper() == "SMTP")
+                        if (item.SenderEmailType.ToUpper() == "SMTP")
                         {
-                            emails.Add((item as dynamic).SenderEmailAddress);
+                            emails.Add(item.SenderEmailAddress);
                         }
 
-                        if ((item as dynamic).Class == 43)
+                        if (item.Class == 43)
                         {
-                            inMail = (item as dynamic).Sender;
+                            addressEntry = item.Sender;
                         }
                         else
                         {
                             // Post items have no sender entry to resolve, so only the raw SMTP
                             // sender address applies.
-                            inMail = null;
+                            addressEntry = null;
                         }
                     }
                     else
                     {
-                        dynamic recipients = (item as dynamic).Recipients;
+                        dynamic recipients = item.Recipients;
                         dynamic recipient;
 
                         if (recipients != null && recipients.Count > 0)
@@ -53,7 +53,7 @@ namespace PyramidCRMConnect2
                             recipient = recipients[1];
                             // Only the first recipient (the collection is 1-based) is resolved,
                             // and its address is kept only if it contains "@".
-                            inMail = recipient.AddressEntry;
+                            addressEntry = recipient.AddressEntry;
 
                             if (recipient.Address.Contains("@") == true)
                             {
@@ -62,24 +62,23 @@ namespace PyramidCRMConnect2
                         }
                     }
 
-                    if (inMail != null)
+                    if (addressEntry != null)
                     {
                         // A directory user is tried before a distribution list. If the entry is
                         // neither, no directory addresses are added.
-                        var senderPart = inMail.GetExchangeUser() ?? inMail.GetExchangeDistributionList();
+                        var exchangeEntry = addressEntry.GetExchangeUser() ?? addressEntry.GetExchangeDistributionList();
 
-                        if (senderPart != null)
+                        if (exchangeEntry != null)
                         {
-                            string email = senderPart.PrimarySmtpAddress;
+                            string email = exchangeEntry.PrimarySmtpAddress;
                             // Directory addresses are added only when not already present, but the
                             // sender, recipient and contact addresses added directly are not
                             // checked for duplicates.
                             if (!string.IsNullOrEmpty(email) && (emails.Contains(email) == false)) emails.Add(email);
                             try
                             {
-                                foreach (var p in senderPart.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x800F101E"))
+                                foreach (string address in exchangeEntry.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x800F101E"))
                                 {
-                                    string address = p;
                                     int pos = address.IndexOf(':');
                                     string prefix = address.Substring(0, pos).ToUpper();
                                     string value = address.Substring(pos + 1);
@@ -96,19 +95,19 @@ namespace PyramidCRMConnect2
                 // 40 (Microsoft Outlook Contact)
                 case 40:
                     // Contact addresses of any type other than SMTP are ignored.
-                    if ((item as dynamic).Email1AddressType.ToUpper() == "SMTP")
+                    if (item.Email1AddressType.ToUpper() == "SMTP")
                     {
-                        emails.Add((item as dynamic).Email1Address);
+                        emails.Add(item.Email1Address);
                     }
 
-                    if ((item as dynamic).Email2AddressType.ToUpper() == "SMTP")
+                    if (item.Email2AddressType.ToUpper() == "SMTP")
                     {
-                        emails.Add((item as dynamic).Email2Address);
+                        emails.Add(item.Email2Address);
                     }
 
-                    if ((item as dynamic).Email3AddressType.ToUpper() == "SMTP")
+                    if (item.Email3AddressType.ToUpper() == "SMTP")
                     {
-                        emails.Add((item as dynamic).Email3Address);
+                        emails.Add(item.Email3Address);
                     }
 
                     break;

@@ -27,7 +27,7 @@ namespace PyramidCRMConnect2
                     // expose a window handle, the active window is used as the owner for the CRM
                     // dialogs.
                     IOleWindow iOleWindow = control.Context as IOleWindow;
-                    IntPtr intPtr = iOleWindow != null ? iOleWindow.GetWindow() : GetActiveWindow();
+                    IntPtr window = iOleWindow != null ? iOleWindow.GetWindow() : GetActiveWindow();
 
                     dynamic item = null;
                     // The context is read through late binding because its concrete interop type
@@ -36,18 +36,18 @@ namespace PyramidCRMConnect2
                     switch ((int)control.Context.GetType().InvokeMember("Class", System.Reflection.BindingFlags.GetProperty, null, control.Context, null))
                     {
                         case 34:
-                            object controlFrame = null;
+                            object selection = null;
                             // Selection can throw when the view has no selection, for example in
                             // some folder types. In that case the item is left null, which each
                             // button handles as "nothing selected".
-                            try { controlFrame = control.Context.GetType().InvokeMember("Selection", System.Reflection.BindingFlags.GetProperty, null, control.Context, null); }
+                            try { selection = control.Context.GetType().InvokeMember("Selection", System.Reflection.BindingFlags.GetProperty, null, control.Context, null); }
                             catch (COMException) { }
-                            if ((controlFrame != null) &&
-                                ((int)controlFrame.GetType().InvokeMember("Count", System.Reflection.BindingFlags.GetProperty, null, controlFrame, null) > 0))
+                            if ((selection != null) &&
+                                ((int)selection.GetType().InvokeMember("Count", System.Reflection.BindingFlags.GetProperty, null, selection, null) > 0))
                             {
                                 // COM collections are indexed from 1, so this takes the first
                                 // selected item only. Any further selected items are ignored.
-                                item = controlFrame.GetType().InvokeMember("Item", System.Reflection.BindingFlags.GetProperty, null, controlFrame, new object[] { 1 });
+                                item = selection.GetType().InvokeMember("Item", System.Reflection.BindingFlags.GetProperty, null, selection, new object[] { 1 });
                             }
                             break;
                         case 35:
@@ -61,74 +61,74 @@ namespace PyramidCRMConnect2
                     {
                         case "CopyToPyramid":
                             if (item == null) TaskDialog.Show(Resources.GetString("NothingSelected"), "", "Pyramid CRM Connect 2", "");
-                            else CopyOutlookItemToPyramid(intPtr, item);
+                            else CopyOutlookItemToPyramid(window, item);
                             return;
                         case "Calendar":
-                            pyramid.Calendar(intPtr);
+                            pyramid.Calendar(window);
                             return;
                         case "NewActivity":
-                            pyramid.NewActivity(intPtr);
+                            pyramid.NewActivity(window);
                             return;
                         case "SearchContact":
-                            pyramid.SearchContact(intPtr);
+                            pyramid.SearchContact(window);
                             return;
                         case "ContactCentral":
-                            if (item == null) pyramid.ContactCentral(intPtr, "");
+                            if (item == null) pyramid.ContactCentral(window, "");
                             else
                             {
                                 string email = String.Join(";", GetEmailAddresses(item));
-                                pyramid.ContactCentral(intPtr, email);
+                                pyramid.ContactCentral(window, email);
                             }
                             return;
                         case "StaffCentral":
-                            if (item == null) pyramid.StaffCentral(intPtr, "");
+                            if (item == null) pyramid.StaffCentral(window, "");
                             else
                             {
                                 string email = String.Join(";", GetEmailAddresses(item));
-                                pyramid.StaffCentral(intPtr, email);
+                                pyramid.StaffCentral(window, email);
                             }
                             return;
                         case "CustomerCentral":
-                            if (item == null) pyramid.CustomerCentral(intPtr, "");
+                            if (item == null) pyramid.CustomerCentral(window, "");
                             else
                             {
                                 string email = String.Join(";", GetEmailAddresses(item));
-                                pyramid.CustomerCentral(intPtr, email);
+                                pyramid.CustomerCentral(window, email);
                             }
                             return;
                         case "SupplierCentral":
-                            if (item == null) pyramid.SupplierCentral(intPtr, "");
+                            if (item == null) pyramid.SupplierCentral(window, "");
                             else
                             {
                                 string email = String.Join(";", GetEmailAddresses(item));
-                                pyramid.SupplierCentral(intPtr, email);
+                                pyramid.SupplierCentral(window, email);
                             }
                             return;
                         case "SendSMS":
-                            if (item == null) pyramid.SMS(intPtr, "");
+                            if (item == null) pyramid.SMS(window, "");
                             else
                             {
                                 // Only the first address returned by GetEmailAddresses is handed
                                 // to the SMS view.
-                                List<string> cellPhoneNumbers = GetEmailAddresses(item);
-                                if (cellPhoneNumbers.Count == 0) pyramid.SMS(intPtr, "");
-                                else pyramid.SMS(intPtr, cellPhoneNumbers[0]);
+                                List<string> emails = GetEmailAddresses(item);
+                                if (emails.Count == 0) pyramid.SMS(window, "");
+                                else pyramid.SMS(window, emails[0]);
                             }
                             return;
                         case "NewContact":
-                            if (item == null) pyramid.NewContact(intPtr, "");
+                            if (item == null) pyramid.NewContact(window, "");
                             else
                             {
                                 List<string> emails = GetEmailAddresses(item);
-                                if (emails.Count == 0) pyramid.NewContact(intPtr, "");
-                                else pyramid.NewContact(intPtr, emails[0]);
+                                if (emails.Count == 0) pyramid.NewContact(window, "");
+                                else pyramid.NewContact(window, emails[0]);
                             }
                             return;
                         case "ActivityStudio":
-                            pyramid.ActivityStudio(intPtr);
+                            pyramid.ActivityStudio(window);
                             return;
                         case "FolderStudio":
-                            pyramid.FolderStudio(intPtr);
+                            pyramid.FolderStudio(window);
                             return;
                         case "ToContact":
                         case "CcContact":
@@ -142,12 +142,12 @@ namespace PyramidCRMConnect2
                                 item = control.Context.GetType().InvokeMember("ActiveInlineResponse", System.Reflection.BindingFlags.GetProperty, null, control.Context, null);
                             }
                             string emailAdress;
-                            if (pyramid.PickContactEmail(intPtr, out emailAdress))
+                            if (pyramid.PickContactEmail(window, out emailAdress))
                             {
-                                foreach (string em in emailAdress.Split(new char[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
+                                foreach (string address in emailAdress.Split(new char[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
                                 {
                                     object recipients = item.GetType().InvokeMember("Recipients", System.Reflection.BindingFlags.GetProperty, null, item, null);
-                                    object recipient = recipients.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod, null, recipients, new object[] { em });
+                                    object recipient = recipients.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod, null, recipients, new object[] { address });
                                     // A new recipient defaults to To. Only Cc and Bcc ids change
                                     // its Type, and the type must be set before Resolve.
                                     if (control.Id.StartsWith("Cc")) recipient.GetType().InvokeMember("Type", System.Reflection.BindingFlags.SetProperty, null, recipient, new object[] { OlMailRecipientType.olCC });
@@ -164,13 +164,13 @@ namespace PyramidCRMConnect2
                                 item = control.Context.GetType().InvokeMember("ActiveInlineResponse", System.Reflection.BindingFlags.GetProperty, null, control.Context, null);
                             }
 
-                            string em2;
-                            if (pyramid.PickCustomerEmail(intPtr, out em2))
+                            string customerEmailAddress;
+                            if (pyramid.PickCustomerEmail(window, out customerEmailAddress))
                             {
-                                foreach (string em in em2.Split(new char[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
+                                foreach (string address in customerEmailAddress.Split(new char[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
                                 {
                                     object recipients = item.GetType().InvokeMember("Recipients", System.Reflection.BindingFlags.GetProperty, null, item, null);
-                                    object recipient = recipients.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod, null, recipients, new object[] { em });
+                                    object recipient = recipients.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod, null, recipients, new object[] { address });
                                     if (control.Id.StartsWith("Cc")) recipient.GetType().InvokeMember("Type", System.Reflection.BindingFlags.SetProperty, null, recipient, new object[] { OlMailRecipientType.olCC });
                                     else if (control.Id.StartsWith("Bcc")) recipient.GetType().InvokeMember("Type", System.Reflection.BindingFlags.SetProperty, null, recipient, new object[] { OlMailRecipientType.olBCC });
                                     recipient.GetType().InvokeMember("Resolve", System.Reflection.BindingFlags.InvokeMethod, null, recipient, null);
@@ -184,13 +184,13 @@ namespace PyramidCRMConnect2
                             {
                                 item = control.Context.GetType().InvokeMember("ActiveInlineResponse", System.Reflection.BindingFlags.GetProperty, null, control.Context, null);
                             }
-                            string em3;
-                            if (pyramid.PickStaffEmail(intPtr, out em3))
+                            string staffEmailAddress;
+                            if (pyramid.PickStaffEmail(window, out staffEmailAddress))
                             {
-                                foreach (string em in em3.Split(new char[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
+                                foreach (string address in staffEmailAddress.Split(new char[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
                                 {
                                     object recipients = item.GetType().InvokeMember("Recipients", System.Reflection.BindingFlags.GetProperty, null, item, null);
-                                    object recipient = recipients.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod, null, recipients, new object[] { em });
+                                    object recipient = recipients.GetType().InvokeMember("Add", System.Reflection.BindingFlags.InvokeMethod, null, recipients, new object[] { address });
                                     if (control.Id.StartsWith("Cc")) recipient.GetType().InvokeMember("Type", System.Reflection.BindingFlags.SetProperty, null, recipient, new object[] { OlMailRecipientType.olCC });
                                     else if (control.Id.StartsWith("Bcc")) recipient.GetType().InvokeMember("Type", System.Reflection.BindingFlags.SetProperty, null, recipient, new object[] { OlMailRecipientType.olBCC });
                                     recipient.GetType().InvokeMember("Resolve", System.Reflection.BindingFlags.InvokeMethod, null, recipient, null);
@@ -222,7 +222,7 @@ namespace PyramidCRMConnect2
                             // keystroke has been processed.
                             try
                             {
-                                ((dynamic)control.Context).CommandBars.ExecuteMso("SendDefault");
+                                control.Context.CommandBars.ExecuteMso("SendDefault");
                             }
                             catch
                             {

@@ -23,25 +23,25 @@ namespace PyramidCRMConnect2
         {
             try
             {
-                string DataNbr = ownFieldCurrentDataNbr;
-                if(DataNbr == "")
+                string dataNbr = ownFieldCurrentDataNbr;
+                if(dataNbr == "")
                 {
                     TaskDialog.Show("Ange ett datanummer.", "", "");
                     return;
                 }
                 // Only one leading "D" or "#" is stripped, so "D123" becomes "123" while "#D1"
                 // becomes "D1" and fails the digit check.
-                if(DataNbr.StartsWith("D") || DataNbr.StartsWith("#"))
-                    DataNbr = DataNbr.Substring(1);
+                if(dataNbr.StartsWith("D") || dataNbr.StartsWith("#"))
+                    dataNbr = dataNbr.Substring(1);
 
                 // A lone prefix such as "D" leaves nothing to insert.
-                if(DataNbr == "")
+                if(dataNbr == "")
                 {
                     TaskDialog.Show("Inte giltigt datanummer.", ownFieldCurrentDataNbr + " är inte ett giltigt datanummer.", "");
                     return;
                 }
 
-                foreach(char c in DataNbr)
+                foreach(char c in dataNbr)
                 {
                     // Char.IsDigit also accepts non-ASCII decimal digits.
                     if(!Char.IsDigit(c))
@@ -53,9 +53,9 @@ namespace PyramidCRMConnect2
 
                 // Word gets the name "D123" and Excel gets "D_123" for the same input "123".
                 if(Application.Name.ToLower().Contains("word"))
-                    WordInsertField(control.Context, "D" + DataNbr, ownFieldCurrentText);
+                    WordInsertField(control.Context, "D" + dataNbr, ownFieldCurrentText);
                 else if(Application.Name.ToLower().Contains("excel"))
-                    ExcelInsertField("D_" + DataNbr, ownFieldCurrentText);
+                    ExcelInsertField("D_" + dataNbr, ownFieldCurrentText);
                 else
                     throw new Exception("Okänt applikationsnamn: " + Application.Name);
 

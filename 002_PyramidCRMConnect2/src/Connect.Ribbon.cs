@@ -250,7 +250,7 @@ namespace PyramidCRMConnect2
 
                 if (MakeSureIsLoggedIn())
                 {
-                    IOleWindow explorerWindow = ((dynamic)Application).ActiveExplorer();
+                    IOleWindow explorerWindow = Application.ActiveExplorer();
                     // With no active explorer the copy gets a zero window handle instead of
                     // failing.
                     IntPtr windowHandle = explorerWindow != null ? explorerWindow.GetWindow() : IntPtr.Zero;
@@ -277,14 +277,14 @@ namespace PyramidCRMConnect2
         {
             try
             {
-                var PyramidConnectFolder = System.IO.Path.GetDirectoryName(new Uri(this.GetType().Assembly.CodeBase).LocalPath);
+                var pyramidConnectFolder = System.IO.Path.GetDirectoryName(new Uri(this.GetType().Assembly.CodeBase).LocalPath);
                 // Trust status is only read when the host is Outlook; the dynamic call keeps Word
                 // and Excel hosts from having to support it.
-                string mssec = (Application is Outlook.Application)
-                    ? Resources.GetString(((dynamic)Application).IsTrusted ? "Trusted" : "NotTrusted") + "\n"
+                string trust = (Application is Outlook.Application)
+                    ? Resources.GetString(Application.IsTrusted ? "Trusted" : "NotTrusted") + "\n"
                     : "";
                 var message = "FENBEZO datasystem ab\n\n" + Resources.GetString("PyramidFolder") + ": " + PyramidFolder + "\n" +
-                              Resources.GetString("InstallationFolder") + ": " + PyramidConnectFolder + "\n"+mssec+
+                              Resources.GetString("InstallationFolder") + ": " + pyramidConnectFolder + "\n"+trust+
                               Resources.GetString((System.Environment.Is64BitProcess ? "ProcessIs64" : "ProcessIs32"));
                 TaskDialog.Show("", message, Resources.GetString("InfoTitle"), "");
             }

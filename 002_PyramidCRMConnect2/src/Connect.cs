@@ -39,7 +39,7 @@ namespace PyramidCRMConnect2
         {
             get
             {
-                return (new Version(((dynamic)Application).Version)).Major;
+                return (new Version(Application.Version)).Major;
             }
         }
 
@@ -158,7 +158,7 @@ namespace PyramidCRMConnect2
                             "Pyramid CRM Connect 2", 
                             Resources.GetString("QuitOutlook")))
                         {
-                            ((dynamic)Application).Quit();
+                            Application.Quit();
                             // Login is skipped when Outlook is quitting, so the caller sees the
                             // user as not logged in.
                             return false;
@@ -177,13 +177,13 @@ namespace PyramidCRMConnect2
             // The start name is the low 32 bits of the current tick count in hex; on each
             // collision the value is incremented, so names run e.g. 1A2B3C4D.msg, 1A2B3C4E.msg
             // until one is free.
-            var testHash = (uint)DateTime.Now.Ticks;
+            var fileNumber = (uint)DateTime.Now.Ticks;
             FileStream msgFile = null;
             var filenameFormat = Path.Combine(folder, "{0:X}.msg");
             string filename;
             do
             {
-                filename = String.Format(filenameFormat, testHash);
+                filename = String.Format(filenameFormat, fileNumber);
                 try
                 {
                     // Create an empty msg'file
@@ -199,7 +199,7 @@ namespace PyramidCRMConnect2
                         throw;
                     }
                 }
-                testHash++;
+                fileNumber++;
             }
             while (msgFile == null);
             // Only the empty file is needed, so the handle is closed at once and the name

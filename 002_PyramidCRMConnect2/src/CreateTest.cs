@@ -24,14 +24,14 @@ namespace PyramidCRMConnect2
 
             try
             {
-                Guid CreateTestConnectGuid = new Guid("B65AD801-ABAF-11D0-BB8B-00A0C90F2744");
+                Guid IID_IDTExtensibility2 = new Guid("B65AD801-ABAF-11D0-BB8B-00A0C90F2744");
                 // Context 1 requests an in-process server only; with PreserveSig false, a failing
                 // HRESULT is thrown as an exception and lands in the catch below.
-                object COM = CoCreateInstance(CLSID_PyramidCRMConnect, null, 1, CreateTestConnectGuid);
+                object connect = CoCreateInstance(CLSID_PyramidCRMConnect, null, 1, IID_IDTExtensibility2);
                 string interfaces = "Interfaces: ";
-                foreach (Type I in COM.GetType().GetInterfaces())
+                foreach (Type implemented in connect.GetType().GetInterfaces())
                 {
-                    interfaces += I.FullName + "; ";
+                    interfaces += implemented.FullName + "; ";
                 }
 
                 ret += "1. Ok\n\n";
@@ -45,11 +45,11 @@ namespace PyramidCRMConnect2
             {
                 // Loads the class from the given library path rather than through the registry;
                 // Unwrap yields the object from the returned handle.
-                object COM = Activator.CreateComInstanceFrom(dll, "PyramidCRMConnect2.Connect").Unwrap();
-                IntPtr d = Marshal.GetIDispatchForObject(COM);
-                IntPtr d2 = Marshal.GetIUnknownForObject(COM);
-                Marshal.Release(d);
-                Marshal.Release(d2);
+                object connect = Activator.CreateComInstanceFrom(dll, "PyramidCRMConnect2.Connect").Unwrap();
+                IntPtr dispatch = Marshal.GetIDispatchForObject(connect);
+                IntPtr unknown = Marshal.GetIUnknownForObject(connect);
+                Marshal.Release(dispatch);
+                Marshal.Release(unknown);
                 ret += "2. Ok\n\n";
             }
             catch (Exception ex)
@@ -62,9 +62,9 @@ namespace PyramidCRMConnect2
                 // Passing true makes an unregistered class id throw here instead of returning
                 // null.
                 Type type = Type.GetTypeFromCLSID(CLSID_PyramidCRMConnect, true);
-                object COM = Activator.CreateInstance(type);
-                IntPtr d2 = Marshal.GetIUnknownForObject(COM);
-                Marshal.Release(d2);
+                object connect = Activator.CreateInstance(type);
+                IntPtr unknown = Marshal.GetIUnknownForObject(connect);
+                Marshal.Release(unknown);
                 ret += "3. Ok\n\n";
             }
             catch (Exception ex)

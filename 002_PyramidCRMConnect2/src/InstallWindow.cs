@@ -129,10 +129,10 @@ Inga extra skript ska köras. (Ta bort UserCRMConnect.vbs/HKCUConnect.vbs från 
         private void testButton_Click(object sender, RoutedEventArgs e)
         {
             // The test uses the folder of the current installation, not the folder entered above.
-            var DLLPath = Path.Combine(currentInstallFolderTextBlock.Text, "PyramidCRMConnect2.dll");
+            var dllPath = Path.Combine(currentInstallFolderTextBlock.Text, "PyramidCRMConnect2.dll");
 
             // The process bitness is shown alongside the test result.
-            TaskDialog.Show("Testresultat", CreateTest.Run(DLLPath), "CRM Connect-installation", 
+            TaskDialog.Show("Testresultat", CreateTest.Run(dllPath), "CRM Connect-installation", 
                 Environment.Is64BitProcess ? "Processen är 64 bitars." : "Processen är 32 bitars.");
         }
 

@@ -15,26 +15,26 @@ namespace PyramidCRMConnect2
             this.pbs.PushString(this.crm114, "");
             // Any return value other than 1 is treated as failure and reported with the event name
             // and the code.
-            int num = this.pbs.ExecuteEvent(this.crm114, "StartProgram");
-            if (num != 1)
+            int result = this.pbs.ExecuteEvent(this.crm114, "StartProgram");
+            if (result != 1)
             {
-                throw new Exception("Fel vid anrop av @StartProgram. ExecuteEvent returnerade " + num);
+                throw new Exception("Fel vid anrop av @StartProgram. ExecuteEvent returnerade " + result);
             }
         }
 
         public bool PickContactEmail(IntPtr parentWindow, out string email)
         {
             this.pbs.SetParent(this.crm114, parentWindow);
-            int num = this.pbs.ExecuteEvent(this.crm114, "PickContactEmail");
-            if (num != 1)
+            int result = this.pbs.ExecuteEvent(this.crm114, "PickContactEmail");
+            if (result != 1)
             {
-                throw new Exception("Fel vid anrop av @PickContactEmail. ExecuteEvent returnerade " + num);
+                throw new Exception("Fel vid anrop av @PickContactEmail. ExecuteEvent returnerade " + result);
             }
             // The first boolean result says whether a contact was picked; the address is read only
             // then, otherwise email is set to an empty string.
-            bool flag = this.pbs.ParamB[this.crm114, 0];
-            email = flag ? this.pbs.ParamW[this.crm114, 0] : "";
-            return flag;
+            bool picked = this.pbs.ParamB[this.crm114, 0];
+            email = picked ? this.pbs.ParamW[this.crm114, 0] : "";
+            return picked;
         }
 
         /// <summary>

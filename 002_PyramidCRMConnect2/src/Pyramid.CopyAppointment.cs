@@ -14,22 +14,22 @@ namespace PyramidCRMConnect2
         /// </summary>
         public void CopyAppointment(IntPtr parentWindow, string itemId, string subject, string body, string priority, string location, bool isAllDay, DateTime start, DateTime end)
             {
-            ((dynamic)this.pbs).SetParent(this.crm114, parentWindow);
+            this.pbs.SetParent(this.crm114, parentWindow);
 
-            ((dynamic)this.pbs).PushString(this.crm114, itemId);
-            ((dynamic)this.pbs).PushString(this.crm114, subject);
-            ((dynamic)this.pbs).PushString(this.crm114, body);
-            ((dynamic)this.pbs).PushString(this.crm114, priority);
-            ((dynamic)this.pbs).PushString(this.crm114, location);
-            ((dynamic)this.pbs).PushBool(this.crm114, isAllDay);
-            ((dynamic)this.pbs).PushString(this.crm114, start.ToString("yyMMdd"));
-            ((dynamic)this.pbs).PushString(this.crm114, start.ToString("HH.mm"));
-            ((dynamic)this.pbs).PushString(this.crm114, end.ToString("yyMMdd"));
-            ((dynamic)this.pbs).PushString(this.crm114, end.ToString("HH.mm"));
+            this.pbs.PushString(this.crm114, itemId);
+            this.pbs.PushString(this.crm114, subject);
+            this.pbs.PushString(this.crm114, body);
+            this.pbs.PushString(this.crm114, priority);
+            this.pbs.PushString(this.crm114, location);
+            this.pbs.PushBool(this.crm114, isAllDay);
+            this.pbs.PushString(this.crm114, start.ToString("yyMMdd"));
+            this.pbs.PushString(this.crm114, start.ToString("HH.mm"));
+            this.pbs.PushString(this.crm114, end.ToString("yyMMdd"));
+            this.pbs.PushString(this.crm114, end.ToString("HH.mm"));
 
             // Only a result of exactly 1 counts as success; any other value raises an exception
             // carrying that value.
-            int result = ((dynamic)this.pbs).ExecuteEvent(this.crm114, "ActivityFromAppointment");
+            int result = this.pbs.ExecuteEvent(this.crm114, "ActivityFromAppointment");
             if (result != 1)
                 throw new Exception("Fel vid anrop av @ActivityFromAppointment. ExecuteEvent returnerade " + result);
             }

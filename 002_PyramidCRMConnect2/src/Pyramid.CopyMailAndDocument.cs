@@ -10,20 +10,20 @@ namespace PyramidCRMConnect2
 
             // The event reports success only as 1; any other value is treated as a failure and
             // thrown, so the out value below is read only after a successful call.
-            int executeResult = (int)pbs.ExecuteEvent(crm114, "GetEmailSavePath");
+            int executeResult = pbs.ExecuteEvent(crm114, "GetEmailSavePath");
 
             if (executeResult != 1)
             {
                 throw new Exception("Fel vid anrop av @GetEmailSavePath. ExecuteEvent returnerade " + executeResult);
             }
 
-            bool result = (bool)pbs.ParamB[crm114, 0];
+            bool result = pbs.ParamB[crm114, 0];
 
             if (result)
             {
                 // A relative path from the CRM system is resolved against PyramidFolder, so a name
                 // like "Mail" becomes a subfolder of it; a rooted path is kept as returned.
-                emailDefaultPath = (string)pbs.ParamW[crm114, 0];
+                emailDefaultPath = pbs.ParamW[crm114, 0];
 
                 if (!System.IO.Path.IsPathRooted(emailDefaultPath))
                     emailDefaultPath = System.IO.Path.Combine(PyramidFolder, emailDefaultPath);
@@ -43,7 +43,7 @@ namespace PyramidCRMConnect2
             pbs.SetParent(crm114, parentWindow);
             pbs.PushString(crm114, fileName);
 
-            int executeResult = (int)pbs.ExecuteEvent(crm114, "ActivityFromWordOrExcel");
+            int executeResult = pbs.ExecuteEvent(crm114, "ActivityFromWordOrExcel");
 
             if (executeResult != 1)
             {
@@ -63,7 +63,7 @@ namespace PyramidCRMConnect2
             pbs.PushString(crm114, fileName);
             pbs.PushBool(crm114, isSentMail);
 
-            int executeResult = (int)pbs.ExecuteEvent(crm114, "ActivityFromMail");
+            int executeResult = pbs.ExecuteEvent(crm114, "ActivityFromMail");
 
             if (executeResult != 1)
             {

@@ -71,7 +71,7 @@ namespace PyramidCRMConnect2
                 if (pbs == null)
                 {
                     pbs = Microsoft.VisualBasic.Interaction.CreateObject(ServerProgId);
-                    crm114 = (int)pbs.LoadServer(PyramidFolder);
+                    crm114 = pbs.LoadServer(PyramidFolder);
                 }
                 return pbs;
             }
@@ -89,7 +89,7 @@ namespace PyramidCRMConnect2
             server.PushString(crm114, language);
             int result = server.ExecuteEvent(crm114, "Login");
             if (result != 1) throw new Exception("Fel vid anrop av @Login. ExecuteEvent returnerade " + result);
-            IsLoggedIn = (bool)server.ParamB[crm114, 0];
+            IsLoggedIn = server.ParamB[crm114, 0];
         }
     }
 }

@@ -17,14 +17,14 @@ namespace PyramidCRMConnect2
             public int length;
             public int flags;
             public int showCmd;
-            public int x1;
-            public int x2;
-            public int x3;
-            public int x4;
-            public int x5;
-            public int x6;
-            public int x7;
-            public int x8;
+            public int ptMinPositionX;
+            public int ptMinPositionY;
+            public int ptMaxPositionX;
+            public int ptMaxPositionY;
+            public int rcNormalPositionLeft;
+            public int rcNormalPositionTop;
+            public int rcNormalPositionRight;
+            public int rcNormalPositionBottom;
         }
     }
 }

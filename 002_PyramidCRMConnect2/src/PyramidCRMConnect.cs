@@ -22,21 +22,21 @@ namespace PyramidCRMConnect2
             pbs.PushString(crm114, "L");
             // The four pushed values are passed to the event in push order: 8012, 1, the address
             // list, then "L". A return value of 1 means success; any other value throws.
-            int timerInterval = pbs.ExecuteEvent(crm114, "StartProgramWithReference");
-            if (timerInterval != 1)
-                throw new Exception("Fel vid anrop av @StartProgramWithReference. ExecuteEvent returnerade " + timerInterval);
+            int result = pbs.ExecuteEvent(crm114, "StartProgramWithReference");
+            if (result != 1)
+                throw new Exception("Fel vid anrop av @StartProgramWithReference. ExecuteEvent returnerade " + result);
         }
 
         public bool PickStaffEmail(IntPtr parentWindow, out string email)
         {
             pbs.SetParent(crm114, parentWindow);
-            int timerInterval = pbs.ExecuteEvent(crm114, "PickStaffEmail");
-            if (timerInterval != 1)
-                throw new Exception("Fel vid anrop av @PickStaffEmail. ExecuteEvent returnerade " + timerInterval);
+            int result = pbs.ExecuteEvent(crm114, "PickStaffEmail");
+            if (result != 1)
+                throw new Exception("Fel vid anrop av @PickStaffEmail. ExecuteEvent returnerade " + result);
             // Flag and address are read from slot 0 after a successful call; with no selection the
             // address comes back as an empty string, never null.
-            bool selectionMade = (bool)pbs.ParamB[crm114, 0];
-            email = (selectionMade) ? (string)pbs.ParamW[crm114, 0] : "";
+            bool selectionMade = pbs.ParamB[crm114, 0];
+            email = selectionMade ? pbs.ParamW[crm114, 0] : "";
             return selectionMade;
         }
     }

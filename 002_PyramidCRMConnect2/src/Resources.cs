@@ -28,7 +28,7 @@ namespace PyramidCRMConnect2
             // "Title_en".
             if (Culture.TwoLetterISOLanguageName != "sv")
                 name = name + "_" + Culture.TwoLetterISOLanguageName;
-            return (string)manager.GetString(name);
+            return manager.GetString(name);
         }
         public static object GetObject(string name)
         {
@@ -39,7 +39,7 @@ namespace PyramidCRMConnect2
         /// </summary>
         public static string GetXml(string name)
         {
-            return (string)manager.GetString(name);
+            return manager.GetString(name);
         }
     }
 }

@@ -761,32 +761,32 @@ namespace PyramidCRMConnect2
         /// <returns>A boolean representing the state of the CheckBox element in the Task Dialog</returns>
         public bool Show()
         {
-            TaskDialogNativeMethods.TASKDIALOGCONFIG TASKDIALOGCONFIG = new TaskDialogNativeMethods.TASKDIALOGCONFIG();
+            TaskDialogNativeMethods.TASKDIALOGCONFIG config = new TaskDialogNativeMethods.TASKDIALOGCONFIG();
             // comctl32 checks cbSize against the layout it expects, so it must come from the
             // marshaled size of this exact class. Adding, removing or reordering fields changes
             // the size and breaks the call.
-            TASKDIALOGCONFIG.cbSize = (uint)Marshal.SizeOf(TASKDIALOGCONFIG);
+            config.cbSize = (uint)Marshal.SizeOf(config);
             // This is the only flag ever set, so whenever a checkbox appears it starts checked.
             // TDF_EXPANDED_BY_DEFAULT is not set, so expanded information always starts collapsed.
-            TASKDIALOGCONFIG.dwFlags = TaskDialogNativeMethods.TASKDIALOG_FLAGS.TDF_VERIFICATION_FLAG_CHECKED;
-            TASKDIALOGCONFIG.pszMainInstruction = MainInstruction;
+            config.dwFlags = TaskDialogNativeMethods.TASKDIALOG_FLAGS.TDF_VERIFICATION_FLAG_CHECKED;
+            config.pszMainInstruction = MainInstruction;
             // TDF_USE_HICON_MAIN is not set, so the union is read as a resource id rather than an
             // icon handle. The ICON values are the standard task dialog icon ids, and ICON.NONE
             // (0) shows no icon.
-            TASKDIALOGCONFIG.MainIcon = new TaskDialogNativeMethods.TASKDIALOGCONFIG_ICON_UNION((int)MainIcon);
-            TASKDIALOGCONFIG.pszContent = Content;
-            TASKDIALOGCONFIG.pszExpandedInformation = ExpandedInformation;
-            TASKDIALOGCONFIG.pszFooter = Footer;
-            TASKDIALOGCONFIG.pszWindowTitle = WindowTitle;
+            config.MainIcon = new TaskDialogNativeMethods.TASKDIALOGCONFIG_ICON_UNION((int)MainIcon);
+            config.pszContent = Content;
+            config.pszExpandedInformation = ExpandedInformation;
+            config.pszFooter = Footer;
+            config.pszWindowTitle = WindowTitle;
 
             // When pszVerificationText stays null, the dialog shows no checkbox at all. An empty
             // VerificationText is treated the same way.
             if (!String.IsNullOrEmpty(VerificationText))
-                TASKDIALOGCONFIG.pszVerificationText = VerificationText;
+                config.pszVerificationText = VerificationText;
 
             // The dialog becomes modal to whichever window is active on the calling thread. If
             // there is none, the handle is zero and the dialog has no owner.
-            TASKDIALOGCONFIG.hwndParent = GetActiveWindow();
+            config.hwndParent = GetActiveWindow();
             int pressedButton;
             int radioButton;
             bool verificationFlag = false;
@@ -797,7 +797,7 @@ namespace PyramidCRMConnect2
             try
             {
                 TaskDialogIndirect
-                    (TASKDIALOGCONFIG, out pressedButton, out radioButton, out verificationFlag);
+                    (config, out pressedButton, out radioButton, out verificationFlag);
             }
             catch (EntryPointNotFoundException)
             {
@@ -822,7 +822,7 @@ namespace PyramidCRMConnect2
                 // The fallback joins every text field into one body, so empty fields leave blank
                 // lines. A MessageBox has no checkbox, so on this path verificationFlag stays
                 // false.
-                MessageBox(TASKDIALOGCONFIG.hwndParent, MainInstruction + "\n\n\n" + Content +
+                MessageBox(config.hwndParent, MainInstruction + "\n\n\n" + Content +
                     "\n\n" + ExpandedInformation + "\n\n" + Footer, WindowTitle, uType);
             }
 

@@ -7,7 +7,7 @@ using Xunit;
 
 namespace PyramidCRMConnect2.Tests
 {
-    /// <summary>The add-in's jobs in the stand-in Office, as a user does them there.</summary>
+    /// <summary>What the add-in does in the stand-in Office, as a user works there.</summary>
     public class OfficeTests : Scratch
     {
         Host host;
