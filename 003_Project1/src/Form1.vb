@@ -67,6 +67,16 @@ Partial Friend Class Form1
     Friend WithEvents Timer1 As System.Windows.Forms.Timer
     Friend WithEvents CheckBoxLock As System.Windows.Forms.CheckBox
     Friend WithEvents CheckBoxLog As System.Windows.Forms.CheckBox
+    Friend WithEvents Button9 As System.Windows.Forms.Button
+    Friend WithEvents LabelRecord As System.Windows.Forms.Label
+    ''' <summary>
+    ''' Public gives no wider reach than Friend here, because the enclosing class is Friend and so
+    ''' stays visible only inside this assembly.
+    ''' </summary>
+    Public WithEvents Button1 As Button
+    Public WithEvents TextNumberToDial As TextBox
+    Public WithEvents CBCallDirect As CheckBox
+    Public WithEvents TextNumberReceived As TextBox
 
     Private Shared m_vb6FormDefInstance As Form1
     Private Shared m_InitializingDefInstance As Boolean
