@@ -597,7 +597,7 @@ Partial Friend Class Form1
 	
 	Private Sub LoadFromRegistry()
 		Dim myKey As RegistryKey
-		Dim gid As String = Nothing
+		Dim messagereply As String = Nothing
 
 		' -------------------------------------------------------
 		' This loads the previous settings from the registry. If
@@ -647,7 +647,7 @@ Partial Friend Class Form1
                 MsgBox(VB.Now & ": Varning: " & RegTAPIDevice & " finns i registry men ej bland tillgängliga enheter.", MsgBoxStyle.OkOnly, "Pyramid CTI")
                 LogPrint(VB.Now & ": Varning: " & RegTAPIDevice & " finns i registry men ej bland tillgängliga enheter.")
 
-                pytcp.PyTCP.SendPyMessage(textPyIP.Text, System.Convert.ToInt32(textPyPort.Text), "CTI_NOTFOUND: " & SelectedTAPIDevice & vbCrLf, False, gid)
+                pytcp.PyTCP.SendPyMessage(textPyIP.Text, System.Convert.ToInt32(textPyPort.Text), "CTI_NOTFOUND: " & SelectedTAPIDevice & vbCrLf, False, messagereply)
                 LogPrint("Sent to Pyramid [CTI_NOTFOUND: " & SelectedTAPIDevice & "]")
                 AdjustTextStatus()
             End If

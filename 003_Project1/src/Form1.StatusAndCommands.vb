@@ -227,9 +227,9 @@ Partial Friend Class Form1
 
     Private Sub CheckActive_CheckStateChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles CheckActive.CheckStateChanged
 
-        Dim t As String
+        Dim messagereply As String
 
-        Dim wasContructing As Boolean = False
+        Dim triedToOpenLine As Boolean = False
 
 
         If IsInitializing Then
@@ -265,7 +265,7 @@ Partial Friend Class Form1
             If etLine1.DeviceActive = False Then
                 ' This marks that the call attempted to open the line, which the startup check
                 ' below requires.
-                wasContructing = True
+                triedToOpenLine = True
                 CommandAnswer.Enabled = True
                 CommandHangup.Enabled = False
                 CommandDialtone.Enabled = True
@@ -389,10 +389,10 @@ Partial Friend Class Form1
         ' set. It reports the device as not active if the selection differs from
         ' SelectedTAPIDevice, the box is unchecked, or the line did not open. Then it closes the
         ' form.
-        If wasContructing And startuptest = True And (TAPIDevice.SelectedItem <> SelectedTAPIDevice Or CheckActive.CheckState = System.Windows.Forms.CheckState.Unchecked Or etLine1.DeviceActive = False) Then
+        If triedToOpenLine And startuptest = True And (TAPIDevice.SelectedItem <> SelectedTAPIDevice Or CheckActive.CheckState = System.Windows.Forms.CheckState.Unchecked Or etLine1.DeviceActive = False) Then
 
             ' Convert.ToInt32 throws if the port text is empty or not a valid Int32.
-            SendPyMessage(textPyIP.Text, Convert.ToInt32(textPyPort.Text), "CTI_NOTACTIVE: " & SelectedTAPIDevice + vbCrLf, False, t)
+            SendPyMessage(textPyIP.Text, Convert.ToInt32(textPyPort.Text), "CTI_NOTACTIVE: " & SelectedTAPIDevice + vbCrLf, False, messagereply)
             LogPrint("Sent to Pyramid [CTI_NOTACTIVE: " & SelectedTAPIDevice & "]")
             MsgBox(Now() & ": Det gick inte att aktivera " & SelectedTAPIDevice, vbOKOnly, "Pyramid CTI")
             LogPrint(Now() & ": Det gick inte att aktivera " & SelectedTAPIDevice)
@@ -408,7 +408,7 @@ Partial Friend Class Form1
 
         ' This is cleared by the run that tried to open the line, so the check above can only succeed
         ' on the first open; a nested run from unchecking the box leaves it to the outer run.
-        If wasContructing Then startuptest = False
+        If triedToOpenLine Then startuptest = False
 
     End Sub
 
@@ -785,19 +785,19 @@ Partial Friend Class Form1
     Private Function IsValidExternalNumber(ByVal innumber As String) As Boolean
 
         Dim ch As Char
+        Dim nrchars As Integer
+        nrchars = 0
         Dim nrdigits As Integer
         nrdigits = 0
-        Dim nrexternal As Integer
-        nrexternal = 0
 
         For Each ch In innumber
-            nrdigits = nrdigits + 1
+            nrchars = nrchars + 1
             If ch >= "0" And ch <= "9" Then
-                nrexternal = nrexternal + 1
+                nrdigits = nrdigits + 1
             End If
         Next
 
-        If nrexternal >= 5 Then
+        If nrdigits >= 5 Then
             LogPrint(innumber & " assumed to be external")
             Return True
         Else

@@ -20,7 +20,7 @@ Partial Friend Class Form1
 
 	'-------------------------------------------------
 	Private Sub Form1_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
-		Dim noOfDevices As Integer
+		Dim deviceIndex As Integer
 
         Me.Width = 410 ' to 425 ' 28 pixels for drop-downs and status bar
         gbInitialized = True
@@ -33,8 +33,8 @@ Partial Friend Class Form1
 		TextWaveFile.Text = GetPath() & "\..\..\..\..\wav\et"
 		TAPIDevice.Items.Clear()
 		etLine1.DeviceID = 0 'not necessary, set automatically during playback
-		For noOfDevices = 0 To etLine1.DeviceCount - 1
-			TAPIDevice.Items.Add((etLine1.DeviceList.ControlDefault(noOfDevices)))
+		For deviceIndex = 0 To etLine1.DeviceCount - 1
+			TAPIDevice.Items.Add((etLine1.DeviceList.ControlDefault(deviceIndex)))
 		Next 
 		'Select first device
 		If TAPIDevice.Items.Count > 0 Then
