@@ -55,13 +55,13 @@ namespace PyXML2Word
         unoidl.com.sun.star.container.XEnumeration xEnumTxtFields;
         unoidl.com.sun.star.container.XNameContainer xNameContainer;
 
-        private static Form1.pathClass _PC1;
+        private static Form1.pathClass _paths;
 
-        public OpenOfficeWriter(Form1.pathClass PC1)
+        public OpenOfficeWriter(Form1.pathClass paths)
         {
             // The path holder is static, so the most recently constructed instance sets the
             // picture folder for all instances.
-            _PC1 = PC1;
+            _paths = paths;
         }
 
         #region OOo interop methods
@@ -444,13 +444,13 @@ namespace PyXML2Word
                     }
                     if (xTextWrkCell == null)
                         return;
-                    byte i1 = 0;
+                    byte cellRow = 0;
                     // Only the second character of the cell name is read as the row number, so
                     // this works for single-digit row names like "C2". A name such as "C12" is
                     // read as row 1, and "AA2" does not parse and is skipped.
-                    if (byte.TryParse(cellName.Substring(1, 1), out i1))
+                    if (byte.TryParse(cellName.Substring(1, 1), out cellRow))
                     {
-                        if (i1 == row)
+                        if (cellRow == row)
                         {
                             // Column letters A to Z map to 1 to 26 (ascii minus 64). For example,
                             // "C2" gives key 3, and its value is the dnr from fieldArgs[2]. The
@@ -795,7 +795,7 @@ namespace PyXML2Word
 
         private void InsertGraphicObjectIntoCell(XCell cell, string fileName)
         {
-            string imagePath = _PC1.gsBmpPath + fileName;
+            string imagePath = _paths.gsBmpPath + fileName;
             if (File.Exists(imagePath))
             {
                 // The picture goes to the start of the cell text. InsertIntoCell has already
@@ -826,7 +826,7 @@ namespace PyXML2Word
 
         private void InsertGraphicObjectIntoField(XTextRange textRange, string fileName)
         {
-            string imagePath = _PC1.gsBmpPath + fileName;
+            string imagePath = _paths.gsBmpPath + fileName;
             if (File.Exists(imagePath))
             {
                 // The shared document cursor is moved to the field anchor so that the picture
