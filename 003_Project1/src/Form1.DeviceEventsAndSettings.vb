@@ -707,8 +707,8 @@ Partial Friend Class Form1
 			End If
 		End If
 		
-		' w must have been created before the form closes; the log is flushed here whether or not
+		' logWriter must have been created before the form closes; the log is flushed here whether or not
 		' settings were saved.
-		w.Flush()
+		logWriter.Flush()
 	End Sub
 End Class

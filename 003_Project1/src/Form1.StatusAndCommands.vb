@@ -124,8 +124,8 @@ Partial Friend Class Form1
         ' Each block ends with a blank line in the log file. Every write is flushed so the file
         ' stays current if the process ends.
         If gLogtoFile Then
-            w.WriteLine()
-            w.Flush()
+            logWriter.WriteLine()
+            logWriter.Flush()
 
         End If
 
@@ -145,7 +145,7 @@ Partial Friend Class Form1
 
         If forcestamp Then
             If leadingchar Then
-                If gLogtoFile Then w.Write("##")
+                If gLogtoFile Then logWriter.Write("##")
                 TextStatus.AppendText("##")
             End If
 
@@ -164,8 +164,8 @@ Partial Friend Class Form1
 
         TextStatus.AppendText(mess & vbCrLf)
         If gLogtoFile Then
-            w.WriteLine(mess)
-            w.Flush()
+            logWriter.WriteLine(mess)
+            logWriter.Flush()
         End If
 
     End Sub
@@ -218,8 +218,8 @@ Partial Friend Class Form1
         TextStatus.AppendText("Session: " & ConvToSessionIdString(gSessionStart) & " Now: " & moment & " -- ")
 
         If gLogtoFile Then
-            w.Write("Session: " & ConvToSessionIdString(gSessionStart) & " Now: " & moment & " -- ")
-            w.Flush()
+            logWriter.Write("Session: " & ConvToSessionIdString(gSessionStart) & " Now: " & moment & " -- ")
+            logWriter.Flush()
         End If
 
 

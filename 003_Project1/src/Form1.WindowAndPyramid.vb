@@ -82,8 +82,8 @@ Partial Friend Class Form1
         AdjustTextStatus()
         LogStop()
         LogPrint("Application closed")
-        w.Flush()
-        w.Close()
+        logWriter.Flush()
+        logWriter.Close()
     End Sub
 
     Private Sub OptionSPOffHook_CheckedChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles OptionSPOffHook.CheckedChanged
@@ -202,8 +202,8 @@ Partial Friend Class Form1
         If s.StartsWith("CTI_QUIT", StringComparison.Ordinal) Then
             LogStop()
             LogPrint("Application closed")
-            w.Flush()
-            w.Close()
+            logWriter.Flush()
+            logWriter.Close()
             Process.GetCurrentProcess().Kill()
         ElseIf s.StartsWith("CTI_SHOW", StringComparison.Ordinal) Then
             Me.WindowState = FormWindowState.Maximized
@@ -406,18 +406,18 @@ Partial Friend Class Form1
     Private Sub CheckBoxLog_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxLog.CheckedChanged
         'Log to file checkbox changed
         If CheckBoxLog.CheckState = CheckState.Checked Then
-            w.BaseStream.Seek(0, IO.SeekOrigin.End)
+            logWriter.BaseStream.Seek(0, IO.SeekOrigin.End)
             gLogtoFile = True
             LogStart()
         Else
             LogStop()
             gLogtoFile = False
-            w.Flush()
+            logWriter.Flush()
         End If
     End Sub
 
     Private Sub Button9_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button9.Click
-        MsgBox("Loggfilens namn:" & ControlChars.CrLf & fs.Name(), MsgBoxStyle.OkOnly, "Pyramid CTI")
+        MsgBox("Loggfilens namn:" & ControlChars.CrLf & logFile.Name(), MsgBoxStyle.OkOnly, "Pyramid CTI")
     End Sub
 
     Private Sub etLine1_OnLineState(ByVal sender As Object, ByVal e As AxetTT37.IetLineEvents_OnLineStateEvent) Handles etLine1.OnLineState

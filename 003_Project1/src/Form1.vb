@@ -127,11 +127,11 @@ Partial Friend Class Form1
     ''' The stream shares read and write access, so a second Form1 or another copy of the program
     ''' opens the same file too.
     ''' </summary>
-    Dim fs As System.IO.FileStream = New System.IO.FileStream(System.Environment.GetEnvironmentVariable("TEMP") & "\\CTI_logfile.txt", System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.ReadWrite, System.IO.FileShare.ReadWrite)
+    Dim logFile As System.IO.FileStream = New System.IO.FileStream(System.Environment.GetEnvironmentVariable("TEMP") & "\\CTI_logfile.txt", System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.ReadWrite, System.IO.FileShare.ReadWrite)
     ''' <summary>
     ''' StreamWriter buffers its output, so text reaches the file only when it is flushed or closed.
     ''' </summary>
-    Dim w As System.IO.StreamWriter = New System.IO.StreamWriter(fs)
+    Dim logWriter As System.IO.StreamWriter = New System.IO.StreamWriter(logFile)
     Dim loc1 As RECT
     Dim loc2 As RECT
     Dim loc3 As RECT
